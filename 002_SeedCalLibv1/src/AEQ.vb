@@ -486,14 +486,14 @@ Public Class AEQ : Implements _AEQ
     ''' The abort flag is seen only while BgTask waits between runs, so Join returns after any run
     ''' in progress has finished. The 300 ms wait timeout bounds the delay once BgTask is waiting.
     ''' </summary>
-    Public Sub Close()
+    Public Sub Close() Implements _AEQ.Close
         BgThreadAbortRequest = True
         BgEvent.Set()
         BgThread.Join()
     End Sub
 
     ' Init
-    Public Function Start(Seed As Integer, SampleRate As Integer) As Integer
+    Public Function Start(Seed As Integer, SampleRate As Integer) As Integer Implements _AEQ.Start
 
         ' Any other seed returns 1 before FS or any table is set. The frequency buffers and
         ' resample tables that every update reads are built only here, so a successful Start must
@@ -512,7 +512,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function Init(ByRef Params As AeqParams) As Integer
+    Public Function Init(ByRef Params As AeqParams) As Integer Implements _AEQ.Init
         Me.Params = Params
         Return 0
     End Function
@@ -521,7 +521,7 @@ Public Class AEQ : Implements _AEQ
     ''' BgTask takes its snapshot replaces the first recording. StartProcessing is raised on the
     ''' caller's thread, before the lock.
     ''' </summary>
-    Public Function ImportRecording(ByRef Rec() As Double, ByRef InvSweep() As Double) As Integer
+    Public Function ImportRecording(ByRef Rec() As Double, ByRef InvSweep() As Double) As Integer Implements _AEQ.ImportRecording
 
         ' Start Processing Event
         RaiseEvent StartProcessing()
@@ -552,7 +552,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function SetIrCutWin(ByRef WParams As IrCutWinParams) As Integer
+    Public Function SetIrCutWin(ByRef WParams As IrCutWinParams) As Integer Implements _AEQ.SetIrCutWin
 
         ' Start Processing Event
         RaiseEvent StartProcessing()
@@ -596,7 +596,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function SetMagnSmoothing(ByRef SParams As SmoothingParams) As Integer
+    Public Function SetMagnSmoothing(ByRef SParams As SmoothingParams) As Integer Implements _AEQ.SetMagnSmoothing
 
         ' Start Processing Event
         RaiseEvent StartProcessing()
@@ -630,7 +630,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function SetPhaseSmoothing(ByRef SParams As SmoothingParams) As Integer
+    Public Function SetPhaseSmoothing(ByRef SParams As SmoothingParams) As Integer Implements _AEQ.SetPhaseSmoothing
 
         ' Start Processing Event
         RaiseEvent StartProcessing()
@@ -661,7 +661,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function SetTarget(ByRef TParams As AeqTargetParams) As Integer
+    Public Function SetTarget(ByRef TParams As AeqTargetParams) As Integer Implements _AEQ.SetTarget
 
         ' Start Processing Event
         RaiseEvent StartProcessing()
@@ -738,7 +738,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function SetPostEq(ByRef EParams As PostEqParams) As Integer
+    Public Function SetPostEq(ByRef EParams As PostEqParams) As Integer Implements _AEQ.SetPostEq
 
         ' Start Processing Event
         RaiseEvent StartProcessing()
@@ -790,7 +790,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function SetAeqMagnCorr(ByRef AParams As AeqCorrParams) As Integer
+    Public Function SetAeqMagnCorr(ByRef AParams As AeqCorrParams) As Integer Implements _AEQ.SetAeqMagnCorr
 
         ' Start Processing Event
         RaiseEvent StartProcessing()
@@ -845,7 +845,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function SetAeqPhaseCorr(ByRef AParams As AeqCorrParams) As Integer
+    Public Function SetAeqPhaseCorr(ByRef AParams As AeqCorrParams) As Integer Implements _AEQ.SetAeqPhaseCorr
 
         ' Start Processing Event
         RaiseEvent StartProcessing()
@@ -898,7 +898,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function SetAeqFir(ByRef FParams As AeqFirParams) As Integer
+    Public Function SetAeqFir(ByRef FParams As AeqFirParams) As Integer Implements _AEQ.SetAeqFir
 
         ' Start Processing Event
         RaiseEvent StartProcessing()
@@ -928,7 +928,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function SetAeqIir(ByRef IParams As AeqIirParams) As Integer
+    Public Function SetAeqIir(ByRef IParams As AeqIirParams) As Integer Implements _AEQ.SetAeqIir
 
         ' Start Processing Event
         RaiseEvent StartProcessing()
@@ -958,7 +958,7 @@ Public Class AEQ : Implements _AEQ
     ''' <summary>
     ''' Runs on the caller's thread; dBBuf must be at least as long as LinBuf.
     ''' </summary>
-    Public Function ComputedBBuffer(ByRef LinBuf() As Double, ByRef dBBuf() As Double) As Integer
+    Public Function ComputedBBuffer(ByRef LinBuf() As Double, ByRef dBBuf() As Double) As Integer Implements _AEQ.ComputedBBuffer
 
         LinTodB(LinBuf, dBBuf, LinBuf.Length)
         Return 0
@@ -966,7 +966,7 @@ Public Class AEQ : Implements _AEQ
     ''' <summary>
     ''' Uses the current FS: at 48 kHz each step is 1/48000 s, about 20.8 us.
     ''' </summary>
-    Public Function ComputeTimeBuffer(ByRef TimeBuf() As Double, ByRef StartTime As Double) As Integer
+    Public Function ComputeTimeBuffer(ByRef TimeBuf() As Double, ByRef StartTime As Double) As Integer Implements _AEQ.ComputeTimeBuffer
 
         ' vars
         Dim TimeRes As Double = 1.0 / FS
@@ -985,7 +985,7 @@ Public Class AEQ : Implements _AEQ
     ''' not a power of two. That rounds up to 32768 and halves to 16384, which selects the 16k
     ''' extended grid.
     ''' </summary>
-    Public Function ComputeFreqBuffer(ByRef FreqBuf() As Double, ByRef FreqLogBuf() As Double) As Integer
+    Public Function ComputeFreqBuffer(ByRef FreqBuf() As Double, ByRef FreqLogBuf() As Double) As Integer Implements _AEQ.ComputeFreqBuffer
 
         ' vars
         Dim Buf() As Double
@@ -1011,7 +1011,7 @@ Public Class AEQ : Implements _AEQ
 
         Return 0
     End Function
-    Public Function ComputeUnwrappedPhaseBuffer(ByRef PhaseBuf() As Double, ByRef UnwrappedPhaseBuf() As Double)
+    Public Function ComputeUnwrappedPhaseBuffer(ByRef PhaseBuf() As Double, ByRef UnwrappedPhaseBuf() As Double) Implements _AEQ.ComputeUnwrappedPhaseBuffer
         fdUnwrapPhase(PhaseBuf, UnwrappedPhaseBuf, PhaseBuf.Length)
         Return 0
     End Function
@@ -1019,7 +1019,7 @@ Public Class AEQ : Implements _AEQ
     ''' For an extended grid, the phase is decimated to the native grid, the group delay is taken
     ''' there, and the result is interpolated back. This is the same route IrCut_Update takes.
     ''' </summary>
-    Public Function ComputeGroupDelayMsBuffer(ByRef FreqBuf() As Double, ByRef UnwrappedPhaseBuf() As Double, ByRef GroupDelayMsBuf() As Double) As Integer
+    Public Function ComputeGroupDelayMsBuffer(ByRef FreqBuf() As Double, ByRef UnwrappedPhaseBuf() As Double, ByRef GroupDelayMsBuf() As Double) As Integer Implements _AEQ.ComputeGroupDelayMsBuffer
 
         ' vars
         Dim FreqBuf2() As Double
@@ -1065,7 +1065,7 @@ Public Class AEQ : Implements _AEQ
     End Function
 
     ' Properties
-    Public Property AeqMode() As Integer
+    Public Property AeqMode() As Integer Implements _AEQ.AeqMode
         Get
             Return Params.AeqMode
         End Get
@@ -1094,7 +1094,7 @@ Public Class AEQ : Implements _AEQ
             End If
         End Set
     End Property
-    Public Property AeqType() As Integer
+    Public Property AeqType() As Integer Implements _AEQ.AeqType
         Get
             Return Params.AeqType
         End Get
@@ -1121,7 +1121,7 @@ Public Class AEQ : Implements _AEQ
             End If
         End Set
     End Property
-    Public Property AeqMaxBoostdB() As Double
+    Public Property AeqMaxBoostdB() As Double Implements _AEQ.AeqMaxBoostdB
         Get
             Return Params.AeqMaxBoostdB
         End Get
@@ -1147,24 +1147,24 @@ Public Class AEQ : Implements _AEQ
             End If
         End Set
     End Property
-    Public ReadOnly Property IrCutWin() As IrCutWinParams
+    Public ReadOnly Property IrCutWin() As IrCutWinParams Implements _AEQ.IrCutWin
         Get
             Return Params._IrCutWin
         End Get
     End Property
-    Public ReadOnly Property AeqMagnCorr() As AeqCorrParams
+    Public ReadOnly Property AeqMagnCorr() As AeqCorrParams Implements _AEQ.AeqMagnCorr
         Get
             Return Params._AeqMagnCorr
         End Get
     End Property
-    Public ReadOnly Property AeqPhaseCorr() As AeqCorrParams
+    Public ReadOnly Property AeqPhaseCorr() As AeqCorrParams Implements _AEQ.AeqPhaseCorr
         Get
             Return Params._AeqPhaseCorr
         End Get
     End Property
 
     ' Ir
-    Public ReadOnly Property IrChanged() As Boolean
+    Public ReadOnly Property IrChanged() As Boolean Implements _AEQ.IrChanged
         Get
             ' Read and clear: returns True once after each IR update, then False until BgTask sets
             ' it again. No lock is taken.
@@ -1173,355 +1173,355 @@ Public Class AEQ : Implements _AEQ
             Return Dummy
         End Get
     End Property
-    Public ReadOnly Property IrTime() As Double()
+    Public ReadOnly Property IrTime() As Double() Implements _AEQ.IrTime
         Get
             ' Returns the current array itself, with no copy; BgTask may replace it on a later
             ' run.
             Return _IrTime
         End Get
     End Property
-    Public ReadOnly Property Ir() As Double()
+    Public ReadOnly Property Ir() As Double() Implements _AEQ.Ir
         Get
             Return _Ir
         End Get
     End Property
-    Public ReadOnly Property IrdB() As Double()
+    Public ReadOnly Property IrdB() As Double() Implements _AEQ.IrdB
         Get
             Return _IrdB
         End Get
     End Property
-    Public ReadOnly Property IrFreq() As Double()
+    Public ReadOnly Property IrFreq() As Double() Implements _AEQ.IrFreq
         Get
             Return _IrFreq
         End Get
     End Property
-    Public ReadOnly Property IrFreqLog() As Double()
+    Public ReadOnly Property IrFreqLog() As Double() Implements _AEQ.IrFreqLog
         Get
             Return _IrFreqLog
         End Get
     End Property
-    Public ReadOnly Property IrMagndB() As Double()
+    Public ReadOnly Property IrMagndB() As Double() Implements _AEQ.IrMagndB
         Get
             Return _IrMagndB
         End Get
     End Property
-    Public ReadOnly Property IrPhase() As Double()
+    Public ReadOnly Property IrPhase() As Double() Implements _AEQ.IrPhase
         Get
             Return _IrPhase
         End Get
     End Property
-    Public ReadOnly Property IrUnwrappedPhase() As Double()
+    Public ReadOnly Property IrUnwrappedPhase() As Double() Implements _AEQ.IrUnwrappedPhase
         Get
             Return _IrUnwrappedPhase
         End Get
     End Property
-    Public ReadOnly Property IrGroupDelayMs() As Double()
+    Public ReadOnly Property IrGroupDelayMs() As Double() Implements _AEQ.IrGroupDelayMs
         Get
             Return _IrGroupDelayMs
         End Get
     End Property
-    Public ReadOnly Property IrLatency() As Integer
+    Public ReadOnly Property IrLatency() As Integer Implements _AEQ.IrLatency
         Get
             Return _IrLatency
         End Get
     End Property
-    Public ReadOnly Property IrMixingTimeMs() As Integer
+    Public ReadOnly Property IrMixingTimeMs() As Integer Implements _AEQ.IrMixingTimeMs
         Get
             Return _IrMixingTimeMs
         End Get
     End Property
 
     ' Ir Cut
-    Public ReadOnly Property IrCutChanged() As Boolean
+    Public ReadOnly Property IrCutChanged() As Boolean Implements _AEQ.IrCutChanged
         Get
             Dim Dummy As Boolean = _IrCutChanged
             _IrCutChanged = False
             Return Dummy
         End Get
     End Property
-    Public ReadOnly Property IrCutTime() As Double()
+    Public ReadOnly Property IrCutTime() As Double() Implements _AEQ.IrCutTime
         Get
             Return _IrCutTime
         End Get
     End Property
-    Public ReadOnly Property IrCut() As Double()
+    Public ReadOnly Property IrCut() As Double() Implements _AEQ.IrCut
         Get
             Return _IrCut
         End Get
     End Property
-    Public ReadOnly Property IrCutdB() As Double()
+    Public ReadOnly Property IrCutdB() As Double() Implements _AEQ.IrCutdB
         Get
             Return _IrCutdB
         End Get
     End Property
-    Public ReadOnly Property IrCutFreq() As Double()
+    Public ReadOnly Property IrCutFreq() As Double() Implements _AEQ.IrCutFreq
         Get
             Return _IrCutFreq
         End Get
     End Property
-    Public ReadOnly Property IrCutFreqLog() As Double()
+    Public ReadOnly Property IrCutFreqLog() As Double() Implements _AEQ.IrCutFreqLog
         Get
             Return _IrCutFreqLog
         End Get
     End Property
-    Public ReadOnly Property IrCutExtFreq() As Double()
+    Public ReadOnly Property IrCutExtFreq() As Double() Implements _AEQ.IrCutExtFreq
         Get
             Return _IrCutExtFreq
         End Get
     End Property
-    Public ReadOnly Property IrCutExtFreqLog() As Double()
+    Public ReadOnly Property IrCutExtFreqLog() As Double() Implements _AEQ.IrCutExtFreqLog
         Get
             Return _IrCutExtFreqLog
         End Get
     End Property
-    Public ReadOnly Property IrCutMagndB() As Double()
+    Public ReadOnly Property IrCutMagndB() As Double() Implements _AEQ.IrCutMagndB
         Get
             Return _IrCutMagndB
         End Get
     End Property
-    Public ReadOnly Property IrCutPhase() As Double()
+    Public ReadOnly Property IrCutPhase() As Double() Implements _AEQ.IrCutPhase
         Get
             Return _IrCutPhase
         End Get
     End Property
-    Public ReadOnly Property IrCutUnwrappedPhase() As Double()
+    Public ReadOnly Property IrCutUnwrappedPhase() As Double() Implements _AEQ.IrCutUnwrappedPhase
         Get
             Return _IrCutUnwrappedPhase
         End Get
     End Property
-    Public ReadOnly Property IrCutGroupDelayMs() As Double()
+    Public ReadOnly Property IrCutGroupDelayMs() As Double() Implements _AEQ.IrCutGroupDelayMs
         Get
             Return _IrCutGroupDelayMs
         End Get
     End Property
 
     ' Ir Cut Smooth
-    Public ReadOnly Property IrCutSmoothChanged() As Boolean
+    Public ReadOnly Property IrCutSmoothChanged() As Boolean Implements _AEQ.IrCutSmoothChanged
         Get
             Dim Dummy As Boolean = _IrCutSmoothChanged
             _IrCutSmoothChanged = False
             Return Dummy
         End Get
     End Property
-    Public ReadOnly Property IrCutSmoothMagndB() As Double()
+    Public ReadOnly Property IrCutSmoothMagndB() As Double() Implements _AEQ.IrCutSmoothMagndB
         Get
             Return _IrCutSmoothMagndB
         End Get
     End Property
-    Public ReadOnly Property IrCutSmoothPhase() As Double()
+    Public ReadOnly Property IrCutSmoothPhase() As Double() Implements _AEQ.IrCutSmoothPhase
         Get
             Return _IrCutSmoothPhase
         End Get
     End Property
-    Public ReadOnly Property IrCutSmoothUnwrappedPhase() As Double()
+    Public ReadOnly Property IrCutSmoothUnwrappedPhase() As Double() Implements _AEQ.IrCutSmoothUnwrappedPhase
         Get
             Return _IrCutSmoothUnwrappedPhase
         End Get
     End Property
-    Public ReadOnly Property IrCutSmoothGroupDelayMs() As Double()
+    Public ReadOnly Property IrCutSmoothGroupDelayMs() As Double() Implements _AEQ.IrCutSmoothGroupDelayMs
         Get
             Return _IrCutSmoothGroupDelayMs
         End Get
     End Property
 
     ' Target (respect to IrCut)
-    Public ReadOnly Property TargetChanged() As Boolean
+    Public ReadOnly Property TargetChanged() As Boolean Implements _AEQ.TargetChanged
         Get
             Dim Dummy As Boolean = _TargetChanged
             _TargetChanged = False
             Return Dummy
         End Get
     End Property
-    Public ReadOnly Property TargetMagndB() As Double()
+    Public ReadOnly Property TargetMagndB() As Double() Implements _AEQ.TargetMagndB
         Get
             Return _TargetMagndB
         End Get
     End Property
 
     ' Post (respect to IrCut)
-    Public ReadOnly Property PostEqChanged() As Boolean
+    Public ReadOnly Property PostEqChanged() As Boolean Implements _AEQ.PostEqChanged
         Get
             Dim Dummy As Boolean = _PostEqChanged
             _PostEqChanged = False
             Return Dummy
         End Get
     End Property
-    Public ReadOnly Property PostEqMagndB() As Double()
+    Public ReadOnly Property PostEqMagndB() As Double() Implements _AEQ.PostEqMagndB
         Get
             Return _PostEqMagndB
         End Get
     End Property
 
     ' Target + Post (respect to IrCut)
-    Public ReadOnly Property TargetPostEqChanged() As Boolean
+    Public ReadOnly Property TargetPostEqChanged() As Boolean Implements _AEQ.TargetPostEqChanged
         Get
             Dim Dummy As Boolean = _TargetPostEqChanged
             _TargetPostEqChanged = False
             Return Dummy
         End Get
     End Property
-    Public ReadOnly Property TargetPostEqMagndB() As Double()
+    Public ReadOnly Property TargetPostEqMagndB() As Double() Implements _AEQ.TargetPostEqMagndB
         Get
             Return _TargetPostEqMagndB
         End Get
     End Property
 
     ' Aeq
-    Public ReadOnly Property AeqChanged() As Boolean
+    Public ReadOnly Property AeqChanged() As Boolean Implements _AEQ.AeqChanged
         Get
             Dim Dummy As Boolean = _AeqChanged
             _AeqChanged = False
             Return Dummy
         End Get
     End Property
-    Public ReadOnly Property AeqTime() As Double()
+    Public ReadOnly Property AeqTime() As Double() Implements _AEQ.AeqTime
         Get
             Return _AeqTime
         End Get
     End Property
-    Public ReadOnly Property Aeq() As Double()
+    Public ReadOnly Property Aeq() As Double() Implements _AEQ.Aeq
         Get
             Return _Aeq
         End Get
     End Property
-    Public ReadOnly Property AeqdB() As Double()
+    Public ReadOnly Property AeqdB() As Double() Implements _AEQ.AeqdB
         Get
             Return _AeqdB
         End Get
     End Property
-    Public ReadOnly Property AeqMagndB() As Double()
+    Public ReadOnly Property AeqMagndB() As Double() Implements _AEQ.AeqMagndB
         Get
             Return _AeqMagndB
         End Get
     End Property
-    Public ReadOnly Property AeqPhase() As Double()
+    Public ReadOnly Property AeqPhase() As Double() Implements _AEQ.AeqPhase
         Get
             Return _AeqPhase
         End Get
     End Property
-    Public ReadOnly Property AeqUnwrappedPhase() As Double()
+    Public ReadOnly Property AeqUnwrappedPhase() As Double() Implements _AEQ.AeqUnwrappedPhase
         Get
             Return _AeqUnwrappedPhase
         End Get
     End Property
-    Public ReadOnly Property AeqGroupDelayMs() As Double()
+    Public ReadOnly Property AeqGroupDelayMs() As Double() Implements _AEQ.AeqGroupDelayMs
         Get
             Return _AeqGroupDelayMs
         End Get
     End Property
-    Public ReadOnly Property AeqFirCoef() As Double()
+    Public ReadOnly Property AeqFirCoef() As Double() Implements _AEQ.AeqFirCoef
         Get
             Return _AeqFirCoef
         End Get
     End Property
-    Public ReadOnly Property AeqFirLatency() As Integer
+    Public ReadOnly Property AeqFirLatency() As Integer Implements _AEQ.AeqFirLatency
         Get
             Return _AeqFirLatency
         End Get
     End Property
-    Public ReadOnly Property AeqFirLatencyMs() As Double
+    Public ReadOnly Property AeqFirLatencyMs() As Double Implements _AEQ.AeqFirLatencyMs
         Get
             Return _AeqFirLatencyMs
         End Get
     End Property
-    Public ReadOnly Property AeqIirFreq() As Integer()
+    Public ReadOnly Property AeqIirFreq() As Integer() Implements _AEQ.AeqIirFreq
         Get
             Return _AeqIirFreq
         End Get
     End Property
-    Public ReadOnly Property AeqIirGain() As Integer()
+    Public ReadOnly Property AeqIirGain() As Integer() Implements _AEQ.AeqIirGain
         Get
             Return _AeqIirGain
         End Get
     End Property
-    Public ReadOnly Property AeqIirQ() As Integer()
+    Public ReadOnly Property AeqIirQ() As Integer() Implements _AEQ.AeqIirQ
         Get
             Return _AeqIirQ
         End Get
     End Property
 
     ' Aeq Magn Corr
-    Public ReadOnly Property AeqMagnCorrChanged() As Boolean
+    Public ReadOnly Property AeqMagnCorrChanged() As Boolean Implements _AEQ.AeqMagnCorrChanged
         Get
             Dim Dummy As Boolean = _AeqMagnCorrChanged
             _AeqMagnCorrChanged = False
             Return Dummy
         End Get
     End Property
-    Public ReadOnly Property AeqMagnCorrPerc() As Double()
+    Public ReadOnly Property AeqMagnCorrPerc() As Double() Implements _AEQ.AeqMagnCorrPerc
         Get
             Return _AeqMagnCorrPerc
         End Get
     End Property
 
     ' Aeq Phase Corr
-    Public ReadOnly Property AeqPhaseCorrChanged() As Boolean
+    Public ReadOnly Property AeqPhaseCorrChanged() As Boolean Implements _AEQ.AeqPhaseCorrChanged
         Get
             Dim Dummy As Boolean = _AeqPhaseCorrChanged
             _AeqPhaseCorrChanged = False
             Return Dummy
         End Get
     End Property
-    Public ReadOnly Property AeqPhaseCorrPerc() As Double()
+    Public ReadOnly Property AeqPhaseCorrPerc() As Double() Implements _AEQ.AeqPhaseCorrPerc
         Get
             Return _AeqPhaseCorrPerc
         End Get
     End Property
 
     ' Aeq + IrCut
-    Public ReadOnly Property XIrCutAeqTime() As Double()
+    Public ReadOnly Property XIrCutAeqTime() As Double() Implements _AEQ.XIrCutAeqTime
         Get
             Return _XIrCutAeqTime
         End Get
     End Property
-    Public ReadOnly Property XIrCutAeq() As Double()
+    Public ReadOnly Property XIrCutAeq() As Double() Implements _AEQ.XIrCutAeq
         Get
             Return _XIrCutAeq
         End Get
     End Property
-    Public ReadOnly Property XIrCutAeqdB() As Double()
+    Public ReadOnly Property XIrCutAeqdB() As Double() Implements _AEQ.XIrCutAeqdB
         Get
             Return _XIrCutAeqdB
         End Get
     End Property
-    Public ReadOnly Property XIrCutAeqMagndB() As Double()
+    Public ReadOnly Property XIrCutAeqMagndB() As Double() Implements _AEQ.XIrCutAeqMagndB
         Get
             Return _XIrCutAeqMagndB
         End Get
     End Property
-    Public ReadOnly Property XIrCutAeqPhase() As Double()
+    Public ReadOnly Property XIrCutAeqPhase() As Double() Implements _AEQ.XIrCutAeqPhase
         Get
             Return _XIrCutAeqPhase
         End Get
     End Property
-    Public ReadOnly Property XIrCutAeqUnwrappedPhase() As Double()
+    Public ReadOnly Property XIrCutAeqUnwrappedPhase() As Double() Implements _AEQ.XIrCutAeqUnwrappedPhase
         Get
             Return _XIrCutAeqUnwrappedPhase
         End Get
     End Property
-    Public ReadOnly Property XIrCutAeqGroupDelayMs() As Double()
+    Public ReadOnly Property XIrCutAeqGroupDelayMs() As Double() Implements _AEQ.XIrCutAeqGroupDelayMs
         Get
             Return _XIrCutAeqGroupDelayMs
         End Get
     End Property
 
     ' Aeq + IrCut smoothed
-    Public ReadOnly Property XIrCutSmoothAeqMagndB() As Double()
+    Public ReadOnly Property XIrCutSmoothAeqMagndB() As Double() Implements _AEQ.XIrCutSmoothAeqMagndB
         Get
             Return _XIrCutSmoothAeqMagndB
         End Get
     End Property
-    Public ReadOnly Property XIrCutSmoothAeqPhase() As Double()
+    Public ReadOnly Property XIrCutSmoothAeqPhase() As Double() Implements _AEQ.XIrCutSmoothAeqPhase
         Get
             Return _XIrCutSmoothAeqPhase
         End Get
     End Property
-    Public ReadOnly Property XIrCutSmoothAeqUnwrappedPhase() As Double()
+    Public ReadOnly Property XIrCutSmoothAeqUnwrappedPhase() As Double() Implements _AEQ.XIrCutSmoothAeqUnwrappedPhase
         Get
             Return _XIrCutSmoothAeqUnwrappedPhase
         End Get
     End Property
-    Public ReadOnly Property XIrCutSmoothAeqGroupDelayMs() As Double()
+    Public ReadOnly Property XIrCutSmoothAeqGroupDelayMs() As Double() Implements _AEQ.XIrCutSmoothAeqGroupDelayMs
         Get
             Return _XIrCutSmoothAeqGroupDelayMs
         End Get
