@@ -2343,6 +2343,7 @@ Public Class AEQ : Implements _AEQ
                 ' A zero-gain bell is neither computed here nor summed below, so its MagndB may
                 ' hold an older curve. The two gain checks must stay in step.
                 If Peq(Idx0).Gain <> 0 Then
+                    dReDim(Peq(Idx0).MagndB, _IrCutExtFreqLen)
                     fdBellMagndB(Peq(Idx0).Freq, Peq(Idx0).Gain, Peq(Idx0).Q, _IrCutExtFreq, Peq(Idx0).MagndB, _IrCutExtFreqLen)
                 End If
                 Peq(Idx0).IsChanged = False
@@ -2395,6 +2396,7 @@ Public Class AEQ : Implements _AEQ
             ' update db buffer if changed
             If Peq(Idx0).IsChanged Then
                 If Peq(Idx0).Gain <> 0 Then
+                    dReDim(Peq(Idx0).MagndB, _IrCutExtFreqLen)
                     fdBellMagndB(Peq(Idx0).Freq, Peq(Idx0).Gain, Peq(Idx0).Q, _IrCutExtFreq, Peq(Idx0).MagndB, _IrCutExtFreqLen)
                 End If
                 Peq(Idx0).IsChanged = False
@@ -2721,8 +2723,9 @@ Public Class AEQ : Implements _AEQ
         dReDim(_XIrCutAeq, _XIrCutAeqTimeLen)
         dReDim(_XIrCutAeqdB, _XIrCutAeqTimeLen)
         ' _IrCutTime(0) * FS is the window start in samples, _IrLatency - LeftTimeLen.
+        ' The spectrum is referenced to the IR peak, which lies _IrLatency samples after time 0.
         fdMagnPhaseToTd(_XIrCutAeqDsMagndB, _XIrCutAeqDsUnwrappedPhase, _XIrCutAeq, _XIrCutAeqTimeLen,
-                            _AeqLatency - _IrCutTime(0) * FS, _IrCutFftLen)
+                            _AeqLatency + _IrLatency - _IrCutTime(0) * FS, _IrCutFftLen)
         LinTodB(_XIrCutAeq, _XIrCutAeqdB, _XIrCutAeqTimeLen)
 
         ' Flag new data available and signal data availability
@@ -2978,11 +2981,11 @@ Public Class AEQ : Implements _AEQ
                                    End Sub)
 
                 ' select between HP and LP filters
-                If LpBestValue < HpBestValue Then
+                If LpBestValue > HpBestValue Then
 
                     ' take the LP filter.
                     BellFreq = LpFreq
-                    ' The LP candidate is taken only when its best value is strictly below HP's;
+                    ' The LP candidate is taken only when its best value is strictly above HP's;
                     ' on a tie the HP candidate is used.
                     BellGain = LpGain(LpBestIdx)
                     BellQ = LpQIdx(LpBestIdx)
@@ -3126,7 +3129,7 @@ Public Class AEQ : Implements _AEQ
         ' The grid has just been trimmed from the 32769-point scratch size to Length0 + 1 points.
         ' The log buffer is allocated to match.
         ReDim ExtFreqLogBuf8k(Length0)
-        FreqLog(ExtFreqBuf8k, ExtFreqLogBuf8k, Length0)
+        FreqLog(ExtFreqBuf8k, ExtFreqLogBuf8k, Length0 + 1)
 
         ' get sine square table for 48000 and 96000
         ReDim ExtFreqSineSqrTable8k48(Length0)
@@ -3189,7 +3192,7 @@ Public Class AEQ : Implements _AEQ
         ' init log 16k ext. freq buffer
         ReDim Preserve ExtFreqBuf16k(Length0)
         ReDim ExtFreqLogBuf16k(Length0)
-        FreqLog(ExtFreqBuf16k, ExtFreqLogBuf16k, Length0)
+        FreqLog(ExtFreqBuf16k, ExtFreqLogBuf16k, Length0 + 1)
 
         ' get sine square table for 48000 and 96000
         ReDim ExtFreqSineSqrTable16k48(Length0)
@@ -3241,7 +3244,7 @@ Public Class AEQ : Implements _AEQ
         ' init log 32k ext. freq buffer
         ReDim Preserve ExtFreqBuf32k(Length0)
         ReDim ExtFreqLogBuf32k(Length0)
-        FreqLog(ExtFreqBuf32k, ExtFreqLogBuf32k, Length0)
+        FreqLog(ExtFreqBuf32k, ExtFreqLogBuf32k, Length0 + 1)
 
         ' get sine square table for 48000 and 96000
         ReDim ExtFreqSineSqrTable32k48(Length0)
