@@ -264,31 +264,40 @@ EXPORT void fdGroupDelayMs(double *Freq, double *Phase, double *GD, int N)
     free(t);
 }
 
-/* The nine parallel parts of the fractional-octave smoothings: part pStep writes its ninth. */
+/* The nine parallel parts of the fractional-octave smoothings: part pStep writes its ninth. The
+ * Hann weight 0.5 + 0.5 cos(c (log2 j - log2 k)) splits by cos(a - b) = cos a cos b + sin a sin b,
+ * so running sums over the bins give each window's weighted mean in constant time. */
 static void smooth_part(double *X, double *Y, double W, int FullBand, double FreqL, double FreqH, int Fs, int pStep,
                         int N, int hann)
 {
     int M = N / 2 + 1, k0 = (int)((long)M * pStep / 9), k1 = (int)((long)M * (pStep + 1) / 9);
-    double df = (double)Fs / N, *out = malloc(sizeof(double) * (k1 - k0 + 1));
+    double df = (double)Fs / N, c = W > 0 ? 2.0 * M_PI / W : 0.0;
+    /* running sums from bin 1: x, x cos, x sin, cos, sin */
+    double *S = calloc(5 * (size_t)(M + 1), sizeof(double)), *out = malloc(sizeof(double) * (k1 - k0 + 1));
+    for (int j = 1; j < M; j++) {
+        double cj = cos(c * log2(j)), sj = sin(c * log2(j)), v[5] = {X[j], X[j] * cj, X[j] * sj, cj, sj};
+        for (int i = 0; i < 5; i++) S[5 * (j + 1) + i] = S[5 * j + i] + v[i];
+    }
     for (int k = k0; k < k1; k++) {
         double f = k * df;
-        if (!FullBand && (f < FreqL || f > FreqH)) { out[k - k0] = X[k]; continue; }
+        if (k == 0 || (!FullBand && (f < FreqL || f > FreqH))) { out[k - k0] = X[k]; continue; }
         int lo = (int)ceil(f * pow(2.0, -W / 2) / df), hi = (int)floor(f * pow(2.0, W / 2) / df);
         if (lo > k) lo = k;
+        if (lo < 1) lo = 1;
         if (hi < k) hi = k;
-        if (lo < 0) lo = 0;
         if (hi > M - 1) hi = M - 1;
-        double sw = 0, s = 0;
-        for (int j = lo; j <= hi; j++) {
-            double w = 1.0;
-            if (hann && j != k) w = j > 0 && W > 0 ? 0.5 + 0.5 * cos(M_PI * log2((double)j / k) / (W / 2)) : 0.0;
-            sw += w;
-            s += w * X[j];
+        double d[5], n = hi - lo + 1;
+        for (int i = 0; i < 5; i++) d[i] = S[5 * (hi + 1) + i] - S[5 * lo + i];
+        if (hann) {
+            double ck = cos(c * log2(k)), sk = sin(c * log2(k));
+            out[k - k0] = (d[0] + ck * d[1] + sk * d[2]) / (n + ck * d[3] + sk * d[4]);
+        } else {
+            out[k - k0] = d[0] / n;
         }
-        out[k - k0] = s / sw;
     }
     memcpy(Y + k0, out, sizeof(double) * (k1 - k0));
     free(out);
+    free(S);
 }
 
 EXPORT void fdpHannSmoothing(double *X, double *Y, double sOctFactor, int FullBand, double FreqL, double FreqH,
