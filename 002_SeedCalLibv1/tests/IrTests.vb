@@ -11,4 +11,63 @@ Public Class IrTests
             Assert.False(A.IrChanged)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub WindowCutsFromStartToEndInTheModesWindow()
+        Using S As New Session
+            S.Import(300)
+            ' The room start lies after 2 ms before the peak (6.25 ms), so it is moved to 4.25 ms.
+            S.A.SetIrCutWin(New IrCutWinParams With {.RoomStart = 0.1, .RoomEnd = 0.2, .SpeakerStart = 0.001, .SpeakerEnd = 0.05, .Taper = 50})
+            S.Wait()
+            Assert.Equal(0.00425, S.A.IrCutTime(0), 6)
+            Assert.Equal(0.2, S.A.IrCutTime.Last(), 6)
+            S.A.AeqMode = AEQ.AEQ_MODE_SPEAKER
+            S.Wait()
+            Assert.Equal(0.001, S.A.IrCutTime(0), 6)
+            Assert.Equal(0.05, S.A.IrCutTime.Last(), 6)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub WindowIsClampedAroundThePeakAndInsideTheIrAndTaperToPercent()
+        Using S As New Session
+            S.Import(300)
+            Dim W As IrCutWinParams = S.A.IrCutWin
+            S.A.SetIrCutWin(New IrCutWinParams With {.RoomStart = -10, .RoomEnd = 10, .SpeakerStart = 0.05, .SpeakerEnd = 0.005, .Taper = 150})
+            S.Wait()
+            Assert.Equal(S.A.IrTime(0), W.RoomStart)
+            Assert.Equal(S.A.IrTime.Last(), W.RoomEnd)
+            Assert.Equal(0.00425, W.SpeakerStart, 9)
+            Assert.Equal(0.00825, W.SpeakerEnd, 9)
+            Assert.Equal(100.0, W.Taper)
+            S.A.SetIrCutWin(New IrCutWinParams With {.RoomStart = 0, .RoomEnd = 0.1, .Taper = -5})
+            S.Wait()
+            Assert.Equal(0.0, W.Taper)
+        End Using
+    End Sub
+
+    ''' <summary>Sum of the absolute steps from bin to bin over the bins Lo..Hi.</summary>
+    Private Shared Function Roughness(Y() As Double, Lo As Integer, Hi As Integer) As Double
+        Return Enumerable.Range(Lo + 1, Hi - Lo).Sum(Function(I) Math.Abs(Y(I + 1) + Y(I - 1) - 2 * Y(I)))
+    End Function
+
+    <Fact>
+    Public Sub SmoothingSmoothsInsideItsBandOnly()
+        Using S As New Session
+            S.Import()
+            Dim Band As New SmoothingParams With {.FreqL = {200}, .FreqH = {5000}, .OctFactor = {1 / 3}}
+            S.A.SetMagnSmoothing(Band)
+            S.Wait()
+            S.A.SetPhaseSmoothing(Band)
+            S.Wait()
+            Dim A As AEQ = S.A, Lo As Integer = Session.Near(A.IrCutFreq, 300), Hi As Integer = Session.Near(A.IrCutFreq, 4000)
+            Assert.True(Roughness(A.IrCutSmoothMagndB, Lo, Hi) < Roughness(A.IrCutMagndB, Lo, Hi))
+            Assert.True(Roughness(A.IrCutSmoothUnwrappedPhase, Lo, Hi) < Roughness(A.IrCutUnwrappedPhase, Lo, Hi))
+            For Each F As Double In {100.0, 10000.0}
+                Dim I As Integer = Session.Near(A.IrCutFreq, F)
+                Assert.Equal(A.IrCutMagndB(I), A.IrCutSmoothMagndB(I))
+                Assert.Equal(A.IrCutUnwrappedPhase(I), A.IrCutSmoothUnwrappedPhase(I))
+            Next
+        End Using
+    End Sub
 End Class
