@@ -1,5 +1,3 @@
-Imports System.Runtime.InteropServices
-
 ''' <summary>
 ''' The event source interface of AEQ, named by its ComSourceInterfaces attribute. COM clients
 ''' receive DataAvailable, StartProcessing and EndProcessing through it.

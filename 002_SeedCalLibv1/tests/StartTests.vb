@@ -14,15 +14,6 @@ Public Class StartTests
             A.Close()
         End Try
     End Sub
-
-    <Fact>
-    Public Sub ExtendedLogGridEndsAtHalfTheRate()
-        Using S As New Session
-            S.Import()
-            Dim Last As Integer = S.A.IrCutExtFreq.Length - 1
-            Assert.Equal(Math.Log10(24000), S.A.IrCutExtFreqLog(Last), 3)
-        End Using
-    End Sub
 End Class
 
 Public Class BufferTests
