@@ -30,7 +30,8 @@ Public Module Program
     ''' <summary>
     ''' The parameters the application hands to Init: room mode, a manual window from 2 ms before
     ''' time 0 to 300 ms, 1/6-octave magnitude and 1/3-octave phase smoothing, a flat target,
-    ''' magnitude correction from 20 Hz to 20 kHz, a 4096-tap FIR and 10 IIR bells.
+    ''' magnitude correction over the range AEQ finds in the measured band (AutoFreqL to AutoFreqH,
+    ''' within 20 Hz to 20 kHz, rolling off over 0.1 octave), a 4096-tap FIR and 10 IIR bells.
     ''' </summary>
     Public Function MakeParams(AeqType As Integer) As AeqParams
         Dim P As New AeqParams
@@ -52,8 +53,9 @@ Public Module Program
         P.Target.Peq = {}
         P.PostEq.Peq = {}
         P.AeqMagnCorr.Enable = True
-        P.AeqMagnCorr.FreqL = New AeqCorrItem With {.Freq = 20, .Perc = 0, .Bw = 1}
-        P.AeqMagnCorr.FreqH = New AeqCorrItem With {.Freq = 20000, .Perc = 0, .Bw = 1}
+        P.AeqMagnCorr.AutoRangeEnable = True
+        P.AeqMagnCorr.FreqL = New AeqCorrItem With {.Freq = 20, .Perc = 0, .Bw = 0.1}
+        P.AeqMagnCorr.FreqH = New AeqCorrItem With {.Freq = 20000, .Perc = 0, .Bw = 0.1}
         P.AeqMagnCorr.Corr = {}
         P.AeqPhaseCorr.Corr = {}
         P.AeqFir.NrTaps = 4096

@@ -33,12 +33,14 @@ Public Class DesignTests
             Assert.Equal(10, A.AeqIirFreq.Length)
             Assert.Contains(Enumerable.Range(0, 10), Function(I) Math.Abs(A.AeqIirFreq(I) - 100) <= 10 And A.AeqIirGain(I) < 30)
             Assert.Contains(A.Aeq.Skip(1), Function(V) V <> 0)
+            ' The example's automatic range keeps every bell inside the measured band.
+            Assert.All(A.AeqIirFreq, Sub(F) Assert.InRange(F, 20, A.AeqMagnCorr.AutoFreqH))
         End Using
     End Sub
 
     <Fact>
     Public Sub FirPlusIirSplitsTheCorrectionBetweenLowBellsAndTheFir()
-        Using S As New Session(AEQ.AEQ_TYPE_FIRIIR)
+        Using S As New Session(AEQ.AEQ_TYPE_FIRIIR, False)
             S.Import()
             Dim A As AEQ = S.A, Bells = Enumerable.Range(0, S.P.AeqIir.NrFilters)
             Assert.Contains(Bells, Function(I) Math.Abs(A.AeqIirFreq(I) - 100) <= 10 And A.AeqIirGain(I) < 30)

@@ -26,7 +26,7 @@ Public Class EngineTests
 
     <Fact>
     Public Sub ParametersReadBackTheInitObjectAndMaxBoostRerunsTheDesign()
-        Using S As New Session
+        Using S As New Session(AEQ.AEQ_TYPE_FIR, False)
             S.Import()
             Dim A As AEQ = S.A, P As AeqParams = S.P
             Assert.Equal(AEQ.AEQ_MODE_ROOM, A.AeqMode)

@@ -1,16 +1,18 @@
 ''' <summary>
 ''' Drives AEQ as a host does: Start with the seed at 48 kHz, Init, then waits for DataAvailable
-''' after each call that reruns the processing. Close ends the worker.
+''' after each call that reruns the processing. Close ends the worker. With AutoRange False the
+''' magnitude correction keeps the example's fixed 20 Hz to 20 kHz range.
 ''' </summary>
 Public Class Session : Implements IDisposable
     Public ReadOnly A As New AEQ
     Public ReadOnly P As AeqParams
     Private ReadOnly Done As New AutoResetEvent(False)
 
-    Public Sub New(Optional AeqType As Integer = AEQ.AEQ_TYPE_FIR)
+    Public Sub New(Optional AeqType As Integer = AEQ.AEQ_TYPE_FIR, Optional AutoRange As Boolean = True)
         AddHandler A.DataAvailable, Sub() Done.Set()
         Assert.Equal(0, A.Start(2126237820, 48000))
         P = MakeParams(AeqType)
+        P.AeqMagnCorr.AutoRangeEnable = AutoRange
         A.Init(P)
     End Sub
 
