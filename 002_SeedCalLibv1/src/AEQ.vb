@@ -700,12 +700,12 @@ Public Class AEQ : Implements _AEQ
             End If
             Dim NewLength As Integer = TParams.Peq.Length
             ' With the same count, only the values and each entry's IsChanged flag are taken, so
-            ' the caller must set IsChanged on every entry it edited. The caller's flags are
-            ' cleared after copying.
+            ' the caller must set IsChanged on every entry it edited. A flag still pending from an
+            ' earlier call stays set. The caller's flags are cleared after copying.
             If NewLength = Length Then
                 ' copy only fields modified
                 For Idx As Integer = 0 To NewLength - 1
-                    tTargetParams.Peq(Idx).IsChanged = TParams.Peq(Idx).IsChanged
+                    tTargetParams.Peq(Idx).IsChanged = tTargetParams.Peq(Idx).IsChanged Or TParams.Peq(Idx).IsChanged
                     tTargetParams.Peq(Idx).Type = TParams.Peq(Idx).Type
                     tTargetParams.Peq(Idx).Freq = TParams.Peq(Idx).Freq
                     tTargetParams.Peq(Idx).Gain = TParams.Peq(Idx).Gain
@@ -760,7 +760,7 @@ Public Class AEQ : Implements _AEQ
             If NewLength = Length Then
                 ' copy only fields modified
                 For Idx As Integer = 0 To NewLength - 1
-                    tPostEqParams.Peq(Idx).IsChanged = EParams.Peq(Idx).IsChanged
+                    tPostEqParams.Peq(Idx).IsChanged = tPostEqParams.Peq(Idx).IsChanged Or EParams.Peq(Idx).IsChanged
                     tPostEqParams.Peq(Idx).Type = EParams.Peq(Idx).Type
                     tPostEqParams.Peq(Idx).Freq = EParams.Peq(Idx).Freq
                     tPostEqParams.Peq(Idx).Gain = EParams.Peq(Idx).Gain
@@ -1669,7 +1669,7 @@ Public Class AEQ : Implements _AEQ
 
                             ' same length, so copy only fields modified
                             For Idx As Integer = 0 To Length - 1
-                                Params.Target.Peq(Idx).IsChanged = tTargetParams.Peq(Idx).IsChanged
+                                Params.Target.Peq(Idx).IsChanged = Params.Target.Peq(Idx).IsChanged Or tTargetParams.Peq(Idx).IsChanged
                                 Params.Target.Peq(Idx).Type = tTargetParams.Peq(Idx).Type
                                 Params.Target.Peq(Idx).Freq = tTargetParams.Peq(Idx).Freq
                                 Params.Target.Peq(Idx).Gain = tTargetParams.Peq(Idx).Gain
@@ -1703,7 +1703,7 @@ Public Class AEQ : Implements _AEQ
 
                             ' same length, so copy only fields modified
                             For Idx As Integer = 0 To Length - 1
-                                Params.PostEq.Peq(Idx).IsChanged = tPostEqParams.Peq(Idx).IsChanged
+                                Params.PostEq.Peq(Idx).IsChanged = Params.PostEq.Peq(Idx).IsChanged Or tPostEqParams.Peq(Idx).IsChanged
                                 Params.PostEq.Peq(Idx).Type = tPostEqParams.Peq(Idx).Type
                                 Params.PostEq.Peq(Idx).Freq = tPostEqParams.Peq(Idx).Freq
                                 Params.PostEq.Peq(Idx).Gain = tPostEqParams.Peq(Idx).Gain

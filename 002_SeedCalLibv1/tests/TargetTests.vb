@@ -7,6 +7,28 @@ Public Class TargetTests
         Return Curve(Session.Near(S.A.IrCutExtFreq, F))
     End Function
 
+    ''' <summary>
+    ''' Calls Setter with the two bells of Peq; in the DataAvailable that follows, on the worker's
+    ''' thread, sets bell 0 to 2 dB and bell 1 to 4 dB with a Setter call each, so that the worker
+    ''' takes both calls at its next snapshot. Waits for that run.
+    ''' </summary>
+    Private Shared Sub EditBothBellsAtOnce(S As Session, Peq() As PeqParams, Setter As Action)
+        Dim Runs As Integer
+        Dim Edit As AEQ.DataAvailableEventHandler = Sub()
+                                                       If Interlocked.Increment(Runs) > 1 Then Return
+                                                       For Idx As Integer = 0 To 1
+                                                           Peq(Idx).Gain = 2 * (Idx + 1)
+                                                           Peq(Idx).IsChanged = True
+                                                           Setter()
+                                                       Next
+                                                   End Sub
+        AddHandler S.A.DataAvailable, Edit
+        Setter()
+        S.Wait()
+        S.Wait()
+        RemoveHandler S.A.DataAvailable, Edit
+    End Sub
+
     <Fact>
     Public Sub BellAddedAfterTheFirstRunShowsAndOnlyChangedEntriesAreRecomputed()
         Using S As New Session
@@ -24,6 +46,11 @@ Public Class TargetTests
             S.A.SetTarget(T)
             S.Wait()
             Assert.InRange(At(S, S.A.TargetMagndB, 1000), 2.9, 3.1)
+            ' Two edits that the worker takes at one snapshot: each entry marked changed is recomputed.
+            T.Peq = {Bell(1000, 6, 1), Bell(8000, 6, 1)}
+            EditBothBellsAtOnce(S, T.Peq, Sub() S.A.SetTarget(T))
+            Assert.InRange(At(S, S.A.TargetMagndB, 1000), 1.9, 2.1)
+            Assert.InRange(At(S, S.A.TargetMagndB, 8000), 3.9, 4.1)
         End Using
     End Sub
 
@@ -51,6 +78,10 @@ Public Class TargetTests
             S.Wait()
             Assert.InRange(At(S, S.A.PostEqMagndB, 3000), -4.1, -3.9)
             Assert.Equal(S.A.TargetMagndB.Zip(S.A.PostEqMagndB, Function(T, P) T + P), S.A.TargetPostEqMagndB)
+            Dim E As New PostEqParams With {.Peq = {Bell(1000, 6, 1), Bell(8000, 6, 1)}}
+            EditBothBellsAtOnce(S, E.Peq, Sub() S.A.SetPostEq(E))
+            Assert.InRange(At(S, S.A.PostEqMagndB, 1000), 1.9, 2.1)
+            Assert.InRange(At(S, S.A.PostEqMagndB, 8000), 3.9, 4.1)
         End Using
     End Sub
 End Class
