@@ -2824,9 +2824,9 @@ Public Class AEQ : Implements _AEQ
         Dim LpValue(4), HpValue(4) As Double
         ' Gains are indexed in half-dB steps, with index 30 at 0 dB. Example: MaxFilterGaindB 6
         ' gives 42, MinFilterGaindB -12 gives 6. The index must stay within the 61 table rows, 0
-        ' to 60.
-        Dim MaxGIdx As Integer = CInt(AeqIirParams.MaxFilterGaindB * 2 + 30)
-        Dim MinGIdx As Integer = CInt(AeqIirParams.MinFilterGaindB * 2 + 30)
+        ' to 60, so both limits are held there.
+        Dim MaxGIdx As Integer = Math.Min(CInt(AeqIirParams.MaxFilterGaindB * 2 + 30), 60)
+        Dim MinGIdx As Integer = Math.Max(CInt(AeqIirParams.MinFilterGaindB * 2 + 30), 0)
         Dim SineSqrTable() As Double
         Dim CpxExpTable() As Double
         Dim GIdxMin, GIdxMax As Integer

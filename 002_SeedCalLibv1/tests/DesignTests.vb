@@ -35,6 +35,13 @@ Public Class DesignTests
             Assert.Contains(A.Aeq.Skip(1), Function(V) V <> 0)
             ' The example's automatic range keeps every bell inside the measured band.
             Assert.All(A.AeqIirFreq, Sub(F) Assert.InRange(F, 20, A.AeqMagnCorr.AutoFreqH))
+            ' A gain limit past the table's -15 dB is held there: a 20 dB cut gets -15 dB bells.
+            S.P.AeqIir.MinFilterGaindB = -20
+            A.SetAeqIir(S.P.AeqIir)
+            S.Wait()
+            A.SetTarget(New AeqTargetParams With {.StartFreq = {-1}, .Peq = {New PeqParams With {.Freq = 1000, .Gain = -20, .Q = 1}}})
+            S.Wait()
+            Assert.Contains(Enumerable.Range(0, 10), Function(I) Math.Abs(A.AeqIirFreq(I) - 1000) <= 100 And A.AeqIirGain(I) = 0)
         End Using
     End Sub
 
