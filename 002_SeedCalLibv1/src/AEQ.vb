@@ -579,11 +579,11 @@ Public Class AEQ : Implements _AEQ
             ' that BgTask computed, so a recording must have been processed first.
             If tIrCutWinParams.RoomStart < _IrTime(0) Then tIrCutWinParams.RoomStart = _IrTime(0)
             If tIrCutWinParams.RoomEnd < _IrLatency / FS + 0.002 Then tIrCutWinParams.RoomEnd = _IrLatency / FS + 0.002
-            If tIrCutWinParams.RoomEnd > _IrTime(_IrFftLen - 1) Then tIrCutWinParams.RoomEnd = _IrTime(_IrFftLen - 1)
+            If tIrCutWinParams.RoomEnd > _IrTime(_IrTime.Length - 1) Then tIrCutWinParams.RoomEnd = _IrTime(_IrTime.Length - 1)
             If tIrCutWinParams.SpeakerStart > _IrLatency / FS - 0.002 Then tIrCutWinParams.SpeakerStart = _IrLatency / FS - 0.002
             If tIrCutWinParams.SpeakerStart < _IrTime(0) Then tIrCutWinParams.SpeakerStart = _IrTime(0)
             If tIrCutWinParams.SpeakerEnd < _IrLatency / FS + 0.002 Then tIrCutWinParams.SpeakerEnd = _IrLatency / FS + 0.002
-            If tIrCutWinParams.SpeakerEnd > _IrTime(_IrFftLen - 1) Then tIrCutWinParams.SpeakerEnd = _IrTime(_IrFftLen - 1)
+            If tIrCutWinParams.SpeakerEnd > _IrTime(_IrTime.Length - 1) Then tIrCutWinParams.SpeakerEnd = _IrTime(_IrTime.Length - 1)
             ' Taper is in percent; IrCut_Update multiplies it by 0.01.
             If tIrCutWinParams.Taper < 0 Then tIrCutWinParams.Taper = 0 Else If tIrCutWinParams.Taper > 100 Then tIrCutWinParams.Taper = 100
 
@@ -2030,18 +2030,22 @@ Public Class AEQ : Implements _AEQ
         dReDim(_IrdB, _IrFftLen)
         LinTodB(_Ir, _IrdB, _IrFftLen)
         _IrMixingTimeMs = 0
-        ' The peak search covers only the first half of the unshifted _IrS, the half at time 0 or
-        ' later. _IrLatency is therefore 0 to _IrFftLenH - 1 samples after time 0.
-        _IrLatency = FindPeakIdx(_IrS, _IrFftLenH)
+        ' SetIrCutWin clamps the window to _IrLatency and _IrTime under BgLock, so both are
+        ' replaced under it and a setter sees either the last IR or this one, whole.
+        SyncLock BgLock
+            ' The peak search covers only the first half of the unshifted _IrS, the half at time 0
+            ' or later. _IrLatency is therefore 0 to _IrFftLenH - 1 samples after time 0.
+            _IrLatency = FindPeakIdx(_IrS, _IrFftLenH)
 
-        ' compute time buffer
-        dReDim(_IrTime, _IrFftLen)
-        Dim TimeRes As Double = 1.0 / FS
-        For Idx As Integer = 0 To _IrFftLen - 1
-            ' Time runs from -_IrFftLenH / FS upward. For 65536 at 48 kHz the first sample is at
-            ' -0.683 s.
-            _IrTime(Idx) = (Idx - _IrFftLenH) * TimeRes
-        Next
+            ' compute time buffer
+            dReDim(_IrTime, _IrFftLen)
+            Dim TimeRes As Double = 1.0 / FS
+            For Idx As Integer = 0 To _IrFftLen - 1
+                ' Time runs from -_IrFftLenH / FS upward. For 65536 at 48 kHz the first sample is
+                ' at -0.683 s.
+                _IrTime(Idx) = (Idx - _IrFftLenH) * TimeRes
+            Next
+        End SyncLock
 
         ' compute frequency buffer
         _IrFreq = GetFreqBuffer(_IrFftLen)

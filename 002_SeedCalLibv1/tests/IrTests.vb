@@ -43,6 +43,19 @@ Public Class IrTests
             S.A.SetIrCutWin(New IrCutWinParams With {.RoomStart = 0, .RoomEnd = 0.1, .Taper = -5})
             S.Wait()
             Assert.Equal(0.0, W.Taper)
+
+            ' A window set while a longer recording is processed is held to the IR that stands.
+            S.A.ImportRecording({1.0}, {1.0})
+            S.Wait()
+            Dim Sweep() As Double = Nothing, InvSweep() As Double = Nothing
+            MakeSweep(Sweep, InvSweep)
+            S.A.ImportRecording(Session.Recording(Sweep, 300), InvSweep)
+            Do While S.A.IrTime.Length = 16384
+                S.A.SetIrCutWin(New IrCutWinParams With {.RoomStart = -10, .RoomEnd = 10})
+            Loop
+            S.Wait()
+            Assert.Equal(300, S.A.IrLatency)
+            Assert.InRange(W.RoomEnd, 0.00825, S.A.IrTime.Last())
         End Using
     End Sub
 
