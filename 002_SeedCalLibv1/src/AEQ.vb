@@ -2098,6 +2098,10 @@ Public Class AEQ : Implements _AEQ
         ' _IrFftLenH + _IrLatency from passing _IrFftLen - 1.
         If LeftTimeLen > _IrFftLenH + _IrLatency Then LeftTimeLen = _IrFftLenH + _IrLatency
         If RightTimeLen >= _IrFftLenH - _IrLatency Then RightTimeLen = _IrFftLenH - _IrLatency - 1
+        ' SetIrCutWin checked the window against the IR of its time. A new IR whose peak lies
+        ' outside the window cuts from or to the peak.
+        If LeftTimeLen < 0 Then LeftTimeLen = 0
+        If RightTimeLen < 0 Then RightTimeLen = 0
 
         ' get fft len
         _IrCutTimeLen = LeftTimeLen + RightTimeLen + 1

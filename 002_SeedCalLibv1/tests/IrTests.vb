@@ -25,6 +25,17 @@ Public Class IrTests
             S.Wait()
             Assert.Equal(0.001, S.A.IrCutTime(0), 6)
             Assert.Equal(0.05, S.A.IrCutTime.Last(), 6)
+
+            ' A window set for a loopback, then a recording whose peak lies past the window's end:
+            ' the cut ends at the peak.
+            S.A.AeqMode = AEQ.AEQ_MODE_ROOM
+            S.Wait()
+            S.A.ImportRecording({1.0}, {1.0})
+            S.Wait()
+            S.A.SetIrCutWin(New IrCutWinParams With {.RoomStart = -0.002, .RoomEnd = 0.003})
+            S.Wait()
+            S.Import(300)
+            Assert.Equal(0.00625, S.A.IrCutTime.Last(), 9)
         End Using
     End Sub
 
