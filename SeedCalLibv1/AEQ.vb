@@ -2752,47 +2752,39 @@ Public Class AEQ : Implements _AEQ
                           ByRef AeqDsUnwrappedPhase() As Double,
                           ByRef AeqUnwrappedPhase() As Double)
 
-        Dim AeqFirTarget() As Double
-        Dim AeqFirPhase() As Double
         Dim AeqFirCutType As Integer
-        Dim ExtFreqLen As Integer
-        Dim ExtFftLenH As Integer
+        Dim FreqLen As Integer
 
         ' vars
-        ExtFftLenH = FftLen \ 2
-        ExtFreqLen = ExtFftLenH + 1
-
-        ' alloc. and copy targets
-        AeqFirTarget = AeqFirTargetMagndB
-        ' Assigning an array copies the reference. AeqFirTarget and AeqFirTargetMagndB are one
-        ' array, passed to fdAeqFirCut in two argument slots; the same holds for the phase.
-        AeqFirPhase = AeqFirTargetUnwrappedPhase
+        FreqLen = FftLen \ 2 + 1
 
         ' get FIR cut type
-        AeqFirCutType = 0
+        AeqFirCutType = AEQ_FIR_CUT_USER
         ' Auto latency: MinimizeError alone selects AEQ_FIR_CUT_AUTO_MIN_ERROR, MinimizeLatency
         ' alone AEQ_FIR_CUT_AUTO_MIN_LATENCY, and both or neither AEQ_FIR_CUT_AUTO_BALANCED.
         If AeqFirParams.AutoLatencyEnable Then
             If AeqFirParams.MinimizeError And Not AeqFirParams.MinimizeLatency Then
-                AeqFirCutType = 1
+                AeqFirCutType = AEQ_FIR_CUT_AUTO_MIN_ERROR
             ElseIf Not AeqFirParams.MinimizeError And AeqFirParams.MinimizeLatency Then
-                AeqFirCutType = 2
+                AeqFirCutType = AEQ_FIR_CUT_AUTO_MIN_LATENCY
             Else
-                AeqFirCutType = 3
+                AeqFirCutType = AEQ_FIR_CUT_AUTO_BALANCED
             End If
         Else
             ' Linear or minimum phase is used only when phase correction is off; otherwise the
             ' type stays AEQ_FIR_CUT_USER.
             If AeqFirParams.LinearPhase And Not Params.AeqPhaseCorr.Enable Then
-                AeqFirCutType = 4
+                AeqFirCutType = AEQ_FIR_CUT_LINEAR_PHASE
             ElseIf AeqFirParams.MinimumPhase And Not Params.AeqPhaseCorr.Enable Then
-                AeqFirCutType = 5
+                AeqFirCutType = AEQ_FIR_CUT_MINIMUM_PHASE
             End If
         End If
 
         ' compute aeq. fir filter using 'rect' window.
         dReDim(AeqFirCoef, AeqFirParams.NrTaps)
-        _AeqFirLatency = fdAeqFirCut(AeqFirTargetMagndB, AeqFirTargetUnwrappedPhase, AeqFirCoef, AeqFirTarget, AeqFirPhase,
+        ' The target arrays are passed in both the input and the output slots, so on return they
+        ' hold the response the FIR achieves.
+        _AeqFirLatency = fdAeqFirCut(AeqFirTargetMagndB, AeqFirTargetUnwrappedPhase, AeqFirCoef, AeqFirTargetMagndB, AeqFirTargetUnwrappedPhase,
                                         AeqFirParams.NrTaps, AeqFirCutType, AeqFirParams.LatencyMs, FftLen)
         ' For example, 2048 samples at 48 kHz is 42.67 ms.
         _AeqFirLatencyMs = _AeqFirLatency * 1000 / FS
@@ -2801,10 +2793,10 @@ Public Class AEQ : Implements _AEQ
         _AeqLatency = _AeqFirLatency
 
         ' compute downsampled versions of magn., unwrapped phase and group_delay
-        fdUnwrapPhase(AeqFirPhase, AeqDsUnwrappedPhase, ExtFreqLen)
+        fdUnwrapPhase(AeqFirTargetUnwrappedPhase, AeqDsUnwrappedPhase, FreqLen)
 
         ' up-sample to full extended freq res buffers
-        ExtFreqFastUpSample(AeqFirTarget, AeqMagndB, FftLen)
+        ExtFreqFastUpSample(AeqFirTargetMagndB, AeqMagndB, FftLen)
         ExtFreqFastUpSample(AeqDsUnwrappedPhase, AeqUnwrappedPhase, FftLen)
     End Sub
     ''' <summary>
