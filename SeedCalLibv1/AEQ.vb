@@ -2494,9 +2494,9 @@ Public Class AEQ : Implements _AEQ
             ' estimate latency as zero.
             _AeqTimeLen = IR_CUT_MIN_PAD_LEN
             dReDim(_Aeq, _AeqTimeLen)
-            Aeq(0) = 1
+            _Aeq(0) = 1
             For Idx As Integer = 1 To _AeqTimeLen - 1
-                Aeq(Idx) = 0
+                _Aeq(Idx) = 0
             Next
 
             ' compute Aeq from BellIIR variables.
@@ -2515,10 +2515,9 @@ Public Class AEQ : Implements _AEQ
             If Params.AeqPhaseCorr.Enable Then
 
                 ' alloc.
-                Dim SmoothUnwrappedPhase() As Double = _IrCutSmoothUnwrappedPhase
                 Dim DsSmoothUnwrappedPhase0() As Double
                 ReDim DsSmoothUnwrappedPhase0(_IrCutFftLenH)
-                fdFastRectSmoothing(SmoothUnwrappedPhase, DsSmoothUnwrappedPhase0, 0.5, True, 0, 0, FS, _IrCutFftLen)
+                fdFastRectSmoothing(_IrCutSmoothUnwrappedPhase, DsSmoothUnwrappedPhase0, 0.5, True, 0, 0, FS, _IrCutFftLen)
 
                 ' get cut freq for ac angle
                 Dim CutFreq As Double = Params.AeqPhaseCorr.CorrFreqH.Freq
@@ -2527,7 +2526,7 @@ Public Class AEQ : Implements _AEQ
                 End If
 
                 ' inverse target pphase
-                fdPhaseInv(_IrCutFreq, SmoothUnwrappedPhase, DsSmoothUnwrappedPhase0, _AeqDsPhaseCorrPerc,
+                fdPhaseInv(_IrCutFreq, _IrCutSmoothUnwrappedPhase, DsSmoothUnwrappedPhase0, _AeqDsPhaseCorrPerc,
                         CutFreq, Params.AeqFir.MaxFreq, _AeqFirTargetUnwrappedPhase, _IrCutFftLenH + 1)
             Else
 
