@@ -1168,9 +1168,9 @@ Public Class AEQ : Implements _AEQ
         Get
             ' Read and clear: returns True once after each IR update, then False until BgTask sets
             ' it again. No lock is taken.
-            Dim Dummy As Boolean = _IrChanged
+            Dim WasChanged As Boolean = _IrChanged
             _IrChanged = False
-            Return Dummy
+            Return WasChanged
         End Get
     End Property
     Public ReadOnly Property IrTime() As Double() Implements _AEQ.IrTime
@@ -1234,9 +1234,9 @@ Public Class AEQ : Implements _AEQ
     ' Ir Cut
     Public ReadOnly Property IrCutChanged() As Boolean Implements _AEQ.IrCutChanged
         Get
-            Dim Dummy As Boolean = _IrCutChanged
+            Dim WasChanged As Boolean = _IrCutChanged
             _IrCutChanged = False
-            Return Dummy
+            Return WasChanged
         End Get
     End Property
     Public ReadOnly Property IrCutTime() As Double() Implements _AEQ.IrCutTime
@@ -1298,9 +1298,9 @@ Public Class AEQ : Implements _AEQ
     ' Ir Cut Smooth
     Public ReadOnly Property IrCutSmoothChanged() As Boolean Implements _AEQ.IrCutSmoothChanged
         Get
-            Dim Dummy As Boolean = _IrCutSmoothChanged
+            Dim WasChanged As Boolean = _IrCutSmoothChanged
             _IrCutSmoothChanged = False
-            Return Dummy
+            Return WasChanged
         End Get
     End Property
     Public ReadOnly Property IrCutSmoothMagndB() As Double() Implements _AEQ.IrCutSmoothMagndB
@@ -1327,9 +1327,9 @@ Public Class AEQ : Implements _AEQ
     ' Target (respect to IrCut)
     Public ReadOnly Property TargetChanged() As Boolean Implements _AEQ.TargetChanged
         Get
-            Dim Dummy As Boolean = _TargetChanged
+            Dim WasChanged As Boolean = _TargetChanged
             _TargetChanged = False
-            Return Dummy
+            Return WasChanged
         End Get
     End Property
     Public ReadOnly Property TargetMagndB() As Double() Implements _AEQ.TargetMagndB
@@ -1341,9 +1341,9 @@ Public Class AEQ : Implements _AEQ
     ' Post (respect to IrCut)
     Public ReadOnly Property PostEqChanged() As Boolean Implements _AEQ.PostEqChanged
         Get
-            Dim Dummy As Boolean = _PostEqChanged
+            Dim WasChanged As Boolean = _PostEqChanged
             _PostEqChanged = False
-            Return Dummy
+            Return WasChanged
         End Get
     End Property
     Public ReadOnly Property PostEqMagndB() As Double() Implements _AEQ.PostEqMagndB
@@ -1355,9 +1355,9 @@ Public Class AEQ : Implements _AEQ
     ' Target + Post (respect to IrCut)
     Public ReadOnly Property TargetPostEqChanged() As Boolean Implements _AEQ.TargetPostEqChanged
         Get
-            Dim Dummy As Boolean = _TargetPostEqChanged
+            Dim WasChanged As Boolean = _TargetPostEqChanged
             _TargetPostEqChanged = False
-            Return Dummy
+            Return WasChanged
         End Get
     End Property
     Public ReadOnly Property TargetPostEqMagndB() As Double() Implements _AEQ.TargetPostEqMagndB
@@ -1369,9 +1369,9 @@ Public Class AEQ : Implements _AEQ
     ' Aeq
     Public ReadOnly Property AeqChanged() As Boolean Implements _AEQ.AeqChanged
         Get
-            Dim Dummy As Boolean = _AeqChanged
+            Dim WasChanged As Boolean = _AeqChanged
             _AeqChanged = False
-            Return Dummy
+            Return WasChanged
         End Get
     End Property
     Public ReadOnly Property AeqTime() As Double() Implements _AEQ.AeqTime
@@ -1443,9 +1443,9 @@ Public Class AEQ : Implements _AEQ
     ' Aeq Magn Corr
     Public ReadOnly Property AeqMagnCorrChanged() As Boolean Implements _AEQ.AeqMagnCorrChanged
         Get
-            Dim Dummy As Boolean = _AeqMagnCorrChanged
+            Dim WasChanged As Boolean = _AeqMagnCorrChanged
             _AeqMagnCorrChanged = False
-            Return Dummy
+            Return WasChanged
         End Get
     End Property
     Public ReadOnly Property AeqMagnCorrPerc() As Double() Implements _AEQ.AeqMagnCorrPerc
@@ -1457,9 +1457,9 @@ Public Class AEQ : Implements _AEQ
     ' Aeq Phase Corr
     Public ReadOnly Property AeqPhaseCorrChanged() As Boolean Implements _AEQ.AeqPhaseCorrChanged
         Get
-            Dim Dummy As Boolean = _AeqPhaseCorrChanged
+            Dim WasChanged As Boolean = _AeqPhaseCorrChanged
             _AeqPhaseCorrChanged = False
-            Return Dummy
+            Return WasChanged
         End Get
     End Property
     Public ReadOnly Property AeqPhaseCorrPerc() As Double() Implements _AEQ.AeqPhaseCorrPerc
@@ -3135,13 +3135,13 @@ Public Class AEQ : Implements _AEQ
         For Idx As Integer = 0 To Length0
             ' Holds sin^2(w/2) for each grid point, where w is the per-sample angle of that
             ' frequency at 48 kHz. The 96 kHz table below holds the same quantity for 96 kHz.
-            Dim Dummy As Double = Math.Sin(KF48 * ExtFreqBuf8k(Idx))
-            ExtFreqSineSqrTable8k48(Idx) = Dummy * Dummy
+            Dim Sine As Double = Math.Sin(KF48 * ExtFreqBuf8k(Idx))
+            ExtFreqSineSqrTable8k48(Idx) = Sine * Sine
         Next
         ReDim ExtFreqSineSqrTable8k96(Length0)
         For Idx As Integer = 0 To Length0
-            Dim Dummy As Double = Math.Sin(KF96 * ExtFreqBuf8k(Idx))
-            ExtFreqSineSqrTable8k96(Idx) = Dummy * Dummy
+            Dim Sine As Double = Math.Sin(KF96 * ExtFreqBuf8k(Idx))
+            ExtFreqSineSqrTable8k96(Idx) = Sine * Sine
         Next
 
         ' init phase angle expontential table
@@ -3196,13 +3196,13 @@ Public Class AEQ : Implements _AEQ
         ' get sine square table for 48000 and 96000
         ReDim ExtFreqSineSqrTable16k48(Length0)
         For Idx As Integer = 0 To Length0
-            Dim Dummy As Double = Math.Sin(KF48 * ExtFreqBuf16k(Idx))
-            ExtFreqSineSqrTable16k48(Idx) = Dummy * Dummy
+            Dim Sine As Double = Math.Sin(KF48 * ExtFreqBuf16k(Idx))
+            ExtFreqSineSqrTable16k48(Idx) = Sine * Sine
         Next
         ReDim ExtFreqSineSqrTable16k96(Length0)
         For Idx As Integer = 0 To Length0
-            Dim Dummy As Double = Math.Sin(KF96 * ExtFreqBuf16k(Idx))
-            ExtFreqSineSqrTable16k96(Idx) = Dummy * Dummy
+            Dim Sine As Double = Math.Sin(KF96 * ExtFreqBuf16k(Idx))
+            ExtFreqSineSqrTable16k96(Idx) = Sine * Sine
         Next
 
         ' init phase angle expontential table
@@ -3248,13 +3248,13 @@ Public Class AEQ : Implements _AEQ
         ' get sine square table for 48000 and 96000
         ReDim ExtFreqSineSqrTable32k48(Length0)
         For Idx As Integer = 0 To Length0
-            Dim Dummy As Double = Math.Sin(KF48 * ExtFreqBuf32k(Idx))
-            ExtFreqSineSqrTable32k48(Idx) = Dummy * Dummy
+            Dim Sine As Double = Math.Sin(KF48 * ExtFreqBuf32k(Idx))
+            ExtFreqSineSqrTable32k48(Idx) = Sine * Sine
         Next
         ReDim ExtFreqSineSqrTable32k96(Length0)
         For Idx As Integer = 0 To Length0
-            Dim Dummy As Double = Math.Sin(KF96 * ExtFreqBuf32k(Idx))
-            ExtFreqSineSqrTable32k96(Idx) = Dummy * Dummy
+            Dim Sine As Double = Math.Sin(KF96 * ExtFreqBuf32k(Idx))
+            ExtFreqSineSqrTable32k96(Idx) = Sine * Sine
         Next
 
         ' init phase angle expontential table
@@ -3494,7 +3494,7 @@ Public Class AEQ : Implements _AEQ
         ' center frequency
         Dim ABuf() As Double
         Dim FreqRes As Double
-        Dim Dummy As Double
+        Dim Sine As Double
         Dim Idx As Integer
 
         ' Any IirFs other than 48000 selects the 96 kHz table.
@@ -3528,13 +3528,13 @@ Public Class AEQ : Implements _AEQ
                 ' fill output buffer with linear freq.
                 If IirFs = 48000 Then
                     For Idx = 0 To FftLen \ 2
-                        Dummy = Math.Sin(KF48 * Idx * FreqRes)
-                        ABuf(Idx) = Dummy * Dummy
+                        Sine = Math.Sin(KF48 * Idx * FreqRes)
+                        ABuf(Idx) = Sine * Sine
                     Next
                 Else
                     For Idx = 0 To FftLen \ 2
-                        Dummy = Math.Sin(KF96 * Idx * FreqRes)
-                        ABuf(Idx) = Dummy * Dummy
+                        Sine = Math.Sin(KF96 * Idx * FreqRes)
+                        ABuf(Idx) = Sine * Sine
                     Next
                 End If
                 Return ABuf
