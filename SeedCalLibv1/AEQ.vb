@@ -3615,8 +3615,8 @@ Public Class AEQ : Implements _AEQ
                 ' 1/8 sample rate (fast -2-3-8)
                 Dim L1 As Double = X(0)
                 Dim L2 As Double
-                Dim C2 As Double
-                Dim R As Double
+                Dim RightWeight As Double
+                Dim LeftWeight As Double
                 For Idx As Integer = 0 To Len0 - 1
 
                     ' interp. 1 src sample to 8 dst samples.
@@ -3624,27 +3624,27 @@ Public Class AEQ : Implements _AEQ
                     ' Each native bin lands unchanged on every 8th output point. The next seven
                     ' points are log-weighted blends of that bin and the following one.
                     Y(8 * Idx) = L1
-                    C2 = FastUpSampleTable8k8(14 * Idx)
-                    R = FastUpSampleTable8k8(14 * Idx + 1)
-                    Y(8 * Idx + 1) = L1 * R + L2 * C2
-                    C2 = FastUpSampleTable8k8(14 * Idx + 2)
-                    R = FastUpSampleTable8k8(14 * Idx + 3)
-                    Y(8 * Idx + 2) = L1 * R + L2 * C2
-                    C2 = FastUpSampleTable8k8(14 * Idx + 4)
-                    R = FastUpSampleTable8k8(14 * Idx + 5)
-                    Y(8 * Idx + 3) = L1 * R + L2 * C2
-                    C2 = FastUpSampleTable8k8(14 * Idx + 6)
-                    R = FastUpSampleTable8k8(14 * Idx + 7)
-                    Y(8 * Idx + 4) = L1 * R + L2 * C2
-                    C2 = FastUpSampleTable8k8(14 * Idx + 8)
-                    R = FastUpSampleTable8k8(14 * Idx + 9)
-                    Y(8 * Idx + 5) = L1 * R + L2 * C2
-                    C2 = FastUpSampleTable8k8(14 * Idx + 10)
-                    R = FastUpSampleTable8k8(14 * Idx + 11)
-                    Y(8 * Idx + 6) = L1 * R + L2 * C2
-                    C2 = FastUpSampleTable8k8(14 * Idx + 12)
-                    R = FastUpSampleTable8k8(14 * Idx + 13)
-                    Y(8 * Idx + 7) = L1 * R + L2 * C2
+                    RightWeight = FastUpSampleTable8k8(14 * Idx)
+                    LeftWeight = FastUpSampleTable8k8(14 * Idx + 1)
+                    Y(8 * Idx + 1) = L1 * LeftWeight + L2 * RightWeight
+                    RightWeight = FastUpSampleTable8k8(14 * Idx + 2)
+                    LeftWeight = FastUpSampleTable8k8(14 * Idx + 3)
+                    Y(8 * Idx + 2) = L1 * LeftWeight + L2 * RightWeight
+                    RightWeight = FastUpSampleTable8k8(14 * Idx + 4)
+                    LeftWeight = FastUpSampleTable8k8(14 * Idx + 5)
+                    Y(8 * Idx + 3) = L1 * LeftWeight + L2 * RightWeight
+                    RightWeight = FastUpSampleTable8k8(14 * Idx + 6)
+                    LeftWeight = FastUpSampleTable8k8(14 * Idx + 7)
+                    Y(8 * Idx + 4) = L1 * LeftWeight + L2 * RightWeight
+                    RightWeight = FastUpSampleTable8k8(14 * Idx + 8)
+                    LeftWeight = FastUpSampleTable8k8(14 * Idx + 9)
+                    Y(8 * Idx + 5) = L1 * LeftWeight + L2 * RightWeight
+                    RightWeight = FastUpSampleTable8k8(14 * Idx + 10)
+                    LeftWeight = FastUpSampleTable8k8(14 * Idx + 11)
+                    Y(8 * Idx + 6) = L1 * LeftWeight + L2 * RightWeight
+                    RightWeight = FastUpSampleTable8k8(14 * Idx + 12)
+                    LeftWeight = FastUpSampleTable8k8(14 * Idx + 13)
+                    Y(8 * Idx + 7) = L1 * LeftWeight + L2 * RightWeight
 
                     ' swap src samples.
                     L1 = L2
@@ -3656,15 +3656,15 @@ Public Class AEQ : Implements _AEQ
                     ' interp. 1 src sample to 4 dst samples.
                     L2 = X(Idx + 1 + Len0)
                     Y(4 * Idx + 8 * Len0) = L1
-                    C2 = FastUpSampleTable8k4(6 * Idx)
-                    R = FastUpSampleTable8k4(6 * Idx + 1)
-                    Y(4 * Idx + 8 * Len0 + 1) = L1 * R + L2 * C2
-                    C2 = FastUpSampleTable8k4(6 * Idx + 2)
-                    R = FastUpSampleTable8k4(6 * Idx + 3)
-                    Y(4 * Idx + 8 * Len0 + 2) = L1 * R + L2 * C2
-                    C2 = FastUpSampleTable8k4(6 * Idx + 4)
-                    R = FastUpSampleTable8k4(6 * Idx + 5)
-                    Y(4 * Idx + 8 * Len0 + 3) = L1 * R + L2 * C2
+                    RightWeight = FastUpSampleTable8k4(6 * Idx)
+                    LeftWeight = FastUpSampleTable8k4(6 * Idx + 1)
+                    Y(4 * Idx + 8 * Len0 + 1) = L1 * LeftWeight + L2 * RightWeight
+                    RightWeight = FastUpSampleTable8k4(6 * Idx + 2)
+                    LeftWeight = FastUpSampleTable8k4(6 * Idx + 3)
+                    Y(4 * Idx + 8 * Len0 + 2) = L1 * LeftWeight + L2 * RightWeight
+                    RightWeight = FastUpSampleTable8k4(6 * Idx + 4)
+                    LeftWeight = FastUpSampleTable8k4(6 * Idx + 5)
+                    Y(4 * Idx + 8 * Len0 + 3) = L1 * LeftWeight + L2 * RightWeight
 
                     ' swap src samples.
                     L1 = L2
@@ -3676,9 +3676,9 @@ Public Class AEQ : Implements _AEQ
                     ' interp. 1 src sample to 2 dst samples.
                     L2 = X(Idx + 1 + Len0 + Len1)
                     Y(2 * Idx + 8 * Len0 + 4 * Len1) = L1
-                    C2 = FastUpSampleTable8k2(2 * Idx)
-                    R = FastUpSampleTable8k2(2 * Idx + 1)
-                    Y(2 * Idx + 8 * Len0 + 4 * Len1 + 1) = L1 * R + L2 * C2
+                    RightWeight = FastUpSampleTable8k2(2 * Idx)
+                    LeftWeight = FastUpSampleTable8k2(2 * Idx + 1)
+                    Y(2 * Idx + 8 * Len0 + 4 * Len1 + 1) = L1 * LeftWeight + L2 * RightWeight
 
                     ' swap src samples.
                     L1 = L2
@@ -3692,22 +3692,22 @@ Public Class AEQ : Implements _AEQ
                 ' 1/4 sample rate (fast -3-4)
                 Dim L1 As Double = X(0)
                 Dim L2 As Double
-                Dim C2 As Double
-                Dim R As Double
+                Dim RightWeight As Double
+                Dim LeftWeight As Double
                 For Idx As Integer = 0 To Len0 - 1
 
                     ' interp. 1 src sample to -3-4 dst samples.
                     L2 = X(Idx + 1)
                     Y(4 * Idx) = L1
-                    C2 = FastUpSampleTable16k4(6 * Idx)
-                    R = FastUpSampleTable16k4(6 * Idx + 1)
-                    Y(4 * Idx + 1) = L1 * R + L2 * C2
-                    C2 = FastUpSampleTable16k4(6 * Idx + 2)
-                    R = FastUpSampleTable16k4(6 * Idx + 3)
-                    Y(4 * Idx + 2) = L1 * R + L2 * C2
-                    C2 = FastUpSampleTable16k4(6 * Idx + 4)
-                    R = FastUpSampleTable16k4(6 * Idx + 5)
-                    Y(4 * Idx + 3) = L1 * R + L2 * C2
+                    RightWeight = FastUpSampleTable16k4(6 * Idx)
+                    LeftWeight = FastUpSampleTable16k4(6 * Idx + 1)
+                    Y(4 * Idx + 1) = L1 * LeftWeight + L2 * RightWeight
+                    RightWeight = FastUpSampleTable16k4(6 * Idx + 2)
+                    LeftWeight = FastUpSampleTable16k4(6 * Idx + 3)
+                    Y(4 * Idx + 2) = L1 * LeftWeight + L2 * RightWeight
+                    RightWeight = FastUpSampleTable16k4(6 * Idx + 4)
+                    LeftWeight = FastUpSampleTable16k4(6 * Idx + 5)
+                    Y(4 * Idx + 3) = L1 * LeftWeight + L2 * RightWeight
 
                     ' swap src samples.
                     L1 = L2
@@ -3719,9 +3719,9 @@ Public Class AEQ : Implements _AEQ
                     ' interp. 1 src sample to 2 dst samples.
                     L2 = X(Idx + 1 + Len0)
                     Y(2 * Idx + 4 * Len0) = L1
-                    C2 = FastUpSampleTable16k2(2 * Idx)
-                    R = FastUpSampleTable16k2(2 * Idx + 1)
-                    Y(2 * Idx + 4 * Len0 + 1) = L1 * R + L2 * C2
+                    RightWeight = FastUpSampleTable16k2(2 * Idx)
+                    LeftWeight = FastUpSampleTable16k2(2 * Idx + 1)
+                    Y(2 * Idx + 4 * Len0 + 1) = L1 * LeftWeight + L2 * RightWeight
 
                     ' swap src samples.
                     L1 = L2
@@ -3735,16 +3735,16 @@ Public Class AEQ : Implements _AEQ
                 ' 1/2 sample rate (fast -2)
                 Dim L1 As Double = X(0)
                 Dim L2 As Double
-                Dim C2 As Double
-                Dim R As Double
+                Dim RightWeight As Double
+                Dim LeftWeight As Double
                 For Idx As Integer = 0 To Len0 - 1
 
                     ' interp. 1 src sample to 2 dst samples.
                     L2 = X(Idx + 1)
                     Y(2 * Idx) = L1
-                    C2 = FastUpSampleTable32k2(2 * Idx)
-                    R = FastUpSampleTable32k2(2 * Idx + 1)
-                    Y(2 * Idx + 1) = L1 * R + L2 * C2
+                    RightWeight = FastUpSampleTable32k2(2 * Idx)
+                    LeftWeight = FastUpSampleTable32k2(2 * Idx + 1)
+                    Y(2 * Idx + 1) = L1 * LeftWeight + L2 * RightWeight
 
                     ' swap src samples.
                     L1 = L2
