@@ -3827,7 +3827,7 @@ Public Class AEQ : Implements _AEQ
         ' pStep 0 builds the magnitude correction curve and pStep 1 the phase one, both on the
         ' log-frequency extended grid. With AutoRangeEnable the automatic range is written back
         ' into Params here.
-        Dim ExtFreqBuf() As Double
+        Dim ExtFreqLogBuf() As Double
         Dim CorrFreqL, CorrFreqH As AeqCorrItem
         Dim Corr() As AeqCorrItem
 
@@ -3864,14 +3864,14 @@ Public Class AEQ : Implements _AEQ
                 If Params.AeqMagnCorr.AutoCorrEnable Then Corr = Params.AeqMagnCorr.AutoCorr
 
                 ' update
-                ExtFreqBuf = GetExtFreqLogBuffer(_IrCutFftLen)
-                fdAeqCorrUpdateCurve(ExtFreqBuf, CorrFreqL.Freq, CorrFreqH.Freq, CorrFreqL.Perc, CorrFreqH.Perc,
+                ExtFreqLogBuf = GetExtFreqLogBuffer(_IrCutFftLen)
+                fdAeqCorrUpdateCurve(ExtFreqLogBuf, CorrFreqL.Freq, CorrFreqH.Freq, CorrFreqL.Perc, CorrFreqH.Perc,
                                  CorrFreqL.Bw, CorrFreqH.Bw, 0, _AeqMagnCorrPerc, _IrCutExtFreqLen)
                 For Idx As Integer = 0 To Corr.Length - 1
                     ' Items with Perc of 1 or more are skipped; the rest are applied on top of the
                     ' range curve.
                     If Corr(Idx).Perc < 1 Then
-                        fdAeqCorrUpdateCurve(ExtFreqBuf, Corr(Idx).Freq, Corr(Idx).Freq, Corr(Idx).Perc, Corr(Idx).Perc,
+                        fdAeqCorrUpdateCurve(ExtFreqLogBuf, Corr(Idx).Freq, Corr(Idx).Freq, Corr(Idx).Perc, Corr(Idx).Perc,
                                          Corr(Idx).Bw, Corr(Idx).Bw, 1, _AeqMagnCorrPerc, _IrCutExtFreqLen)
                     End If
                 Next
@@ -3908,12 +3908,12 @@ Public Class AEQ : Implements _AEQ
                 ' update
                 dReDim(_AeqPhaseCorrPerc, _IrCutExtFreqLen)
                 dReDim(_AeqDsPhaseCorrPerc, _IrCutFftLenH + 1)
-                ExtFreqBuf = GetExtFreqLogBuffer(_IrCutFftLen)
-                fdAeqCorrUpdateCurve(ExtFreqBuf, CorrFreqL.Freq, CorrFreqH.Freq, CorrFreqL.Perc, CorrFreqH.Perc,
+                ExtFreqLogBuf = GetExtFreqLogBuffer(_IrCutFftLen)
+                fdAeqCorrUpdateCurve(ExtFreqLogBuf, CorrFreqL.Freq, CorrFreqH.Freq, CorrFreqL.Perc, CorrFreqH.Perc,
                                  CorrFreqL.Bw, CorrFreqH.Bw, 0, _AeqPhaseCorrPerc, _IrCutExtFreqLen)
                 For Idx As Integer = 0 To Corr.Length - 1
                     If Corr(Idx).Perc < 1 Then
-                        fdAeqCorrUpdateCurve(ExtFreqBuf, Corr(Idx).Freq, Corr(Idx).Freq, Corr(Idx).Perc, Corr(Idx).Perc,
+                        fdAeqCorrUpdateCurve(ExtFreqLogBuf, Corr(Idx).Freq, Corr(Idx).Freq, Corr(Idx).Perc, Corr(Idx).Perc,
                                          Corr(Idx).Bw, Corr(Idx).Bw, 1, _AeqPhaseCorrPerc, _IrCutExtFreqLen)
                     End If
                 Next
