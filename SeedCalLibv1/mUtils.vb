@@ -120,29 +120,29 @@ Module mUtils
         Dim A As Double
         Dim Tmp As Double
         Dim Tmp1, Tmp2, Tmp3, Tmp4 As Double
-        Dim IForY_IsNeg As Boolean
-        Dim Y As Double
+        Dim NegativeGain As Boolean
+        Dim AbsGain As Double
         Dim BellAlpha As Double = Math.PI / 48000.0R
 
         ComputeBellCoef = New IirFilter
-        IForY_IsNeg = False
-        Y = Gain
+        NegativeGain = False
+        AbsGain = Gain
 
-        If Y < 0.0 Then
-            Y = Y * (-1.0)
-            IForY_IsNeg = True
+        If AbsGain < 0.0 Then
+            AbsGain = AbsGain * (-1.0)
+            NegativeGain = True
         End If
 
         Tmp = Math.Tan(BellAlpha * Fc)
         Tmp4 = 1.0 / InterpolateBellQ(Q, Gain)
         Tmp1 = 1.0 + Tmp * Tmp
         Tmp2 = Tmp * Tmp4
-        Tmp3 = Math.Pow(10, (Y * 0.05))
+        Tmp3 = Math.Pow(10, (AbsGain * 0.05))
 
         ' A cut moves Tmp3 from the numerator terms to the denominator terms. A cut of -G dB is
         ' then the exact inverse of a boost of +G dB at the same Fc and Q. Gain 0 makes numerator
         ' and denominator identical, which is a flat filter.
-        If IForY_IsNeg Then
+        If NegativeGain Then
             A = 1.0 / (Tmp1 + Tmp2 * Tmp3)
             ComputeBellCoef.a1 = 2.0 * (Tmp1 - 2.0) * A
             ComputeBellCoef.a2 = (Tmp1 - (Tmp2 * Tmp3)) * A
@@ -169,7 +169,7 @@ Module mUtils
         Dim a1, a2, b0, b1, b2 As Double
         Dim Tmp1, Tmp2 As Double
         Dim Tmp3, Tmp4 As Double
-        Dim DenominatorForY_IsNeg As Double
+        Dim DenominatorSumSqr As Double
         Dim SinFreqTmp As Double
         Dim BellAlpha As Double = Math.PI / 48000.0R
 
@@ -180,8 +180,8 @@ Module mUtils
         b2 = Coef.b2
         Tmp1 = (b0 + b1 + b2) * 0.5
         Tmp1 = Tmp1 * Tmp1
-        DenominatorForY_IsNeg = (1.0 + a1 + a2) * 0.5
-        DenominatorForY_IsNeg = DenominatorForY_IsNeg * DenominatorForY_IsNeg
+        DenominatorSumSqr = (1.0 + a1 + a2) * 0.5
+        DenominatorSumSqr = DenominatorSumSqr * DenominatorSumSqr
         SinFreqTmp = Math.Sin(BellAlpha * Freq)
         SinFreqTmp = SinFreqTmp * SinFreqTmp
         Tmp3 = (4.0 * b0 * b2) * (1.0 - SinFreqTmp)
@@ -189,7 +189,7 @@ Module mUtils
         Tmp2 = 10 * Math.Log10(Tmp1 - SinFreqTmp * (Tmp3 + Tmp4))
         Tmp3 = 4.0 * a2 * (1.0 - SinFreqTmp)
         Tmp4 = a1 * (1.0 + a2)
-        ComputeBellMagn = Tmp2 - 10.0 * Math.Log10(DenominatorForY_IsNeg - SinFreqTmp * (Tmp3 + Tmp4))
+        ComputeBellMagn = Tmp2 - 10.0 * Math.Log10(DenominatorSumSqr - SinFreqTmp * (Tmp3 + Tmp4))
 
     End Function
 
@@ -198,31 +198,31 @@ Module mUtils
     ''' boost and cut share it. At 3 dB the factor is 1.9799, and at 6 dB it is about 1.4001.
     ''' </summary>
     Function InterpolateBellQ(ByVal Q As Double, ByVal Gain As Double) As Double
-        Dim Yvalue As Double
-        Dim MulImf As Double
-        Dim Y As Double
+        Dim Product As Double
+        Dim QFactor As Double
+        Dim AbsGain As Double
 
-        Y = Gain
+        AbsGain = Gain
 
-        If (Y < 0.0) Then
-            Y = Y * (-1.0)
+        If (AbsGain < 0.0) Then
+            AbsGain = AbsGain * (-1.0)
         End If
 
-        Yvalue = Y - 3.0
-        MulImf = 1.9799 - 0.19327634 * Yvalue
-        Yvalue = Yvalue * (Y - 6.0)
-        MulImf = MulImf + 0.01610636 * Yvalue
-        Yvalue = Yvalue * (Y - 9.0)
-        MulImf = MulImf - 0.00052378412 * Yvalue
-        Yvalue = Yvalue * (Y - 12.0)
-        MulImf = MulImf - 0.000032736507 * Yvalue
+        Product = AbsGain - 3.0
+        QFactor = 1.9799 - 0.19327634 * Product
+        Product = Product * (AbsGain - 6.0)
+        QFactor = QFactor + 0.01610636 * Product
+        Product = Product * (AbsGain - 9.0)
+        QFactor = QFactor - 0.00052378412 * Product
+        Product = Product * (AbsGain - 12.0)
+        QFactor = QFactor - 0.000032736507 * Product
 
         ' The factor is capped at its 3 dB value. Below 3 dB the polynomial rises above the cap; 0
         ' dB would give about 2.87.
-        If (MulImf > 1.9799) Then
+        If (QFactor > 1.9799) Then
             InterpolateBellQ = Q * 1.9799
         Else
-            InterpolateBellQ = Q * MulImf
+            InterpolateBellQ = Q * QFactor
         End If
 
     End Function
