@@ -55,34 +55,32 @@ Friend Module mIIR
         Dim om As Double
         Select Case fType
             Case IIR_TYPE_HIGHPASS_Q
-                Dim sn, cs, den, alpha As Double
-                Dim num As Double
+                Dim sn, cs, alpha As Double
+                Dim oneOverA0 As Double
                 om = 2.0 * Math.PI * Freq / Fs
                 cs = Math.Cos(om)
                 sn = Math.Sin(om)
                 alpha = sn / (2.0 * Q)
-                den = 1.0 + alpha
-                num = 1.0 / den
-                filter.a1 = -2.0 * cs * num
-                filter.a2 = (1.0 - alpha) * num
-                filter.b0 = 0.5 * (1.0 + cs) * num
+                oneOverA0 = 1.0 / (1.0 + alpha)
+                filter.a1 = -2.0 * cs * oneOverA0
+                filter.a2 = (1.0 - alpha) * oneOverA0
+                filter.b0 = 0.5 * (1.0 + cs) * oneOverA0
                 ' b0+b1+b2 is zero, giving a null at DC.
                 filter.b1 = -2.0 * filter.b0
                 filter.b2 = filter.b0
 
 
             Case IIR_TYPE_LOWPASS_Q
-                Dim sn, cs, alpha, den, Gain As Double
-                Dim num As Double
+                Dim sn, cs, alpha As Double
+                Dim oneOverA0 As Double
                 om = 2.0 * Math.PI * Freq / Fs
                 cs = Math.Cos(om)
                 sn = Math.Sin(om)
                 alpha = sn / (2.0 * Q)
-                den = 1.0 + alpha
-                num = 1.0 / den
-                filter.a1 = -2.0 * cs * num
-                filter.a2 = (1.0 - alpha) * num
-                filter.b0 = 0.5 * (1.0 - cs) * num
+                oneOverA0 = 1.0 / (1.0 + alpha)
+                filter.a1 = -2.0 * cs * oneOverA0
+                filter.a2 = (1.0 - alpha) * oneOverA0
+                filter.b0 = 0.5 * (1.0 - cs) * oneOverA0
                 ' b0-b1+b2 is zero, giving a null at Nyquist.
                 filter.b1 = 2.0 * filter.b0
                 filter.b2 = filter.b0

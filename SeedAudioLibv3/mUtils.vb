@@ -166,28 +166,28 @@ Friend Module mUtils
 
     Public Function InterpolateBellQ(ByVal Q As Double, ByVal Gain As Double) As Double
 
-        Dim a As Double = Gain
-        If (a < 0) Then
-            a *= -1
+        Dim absGain As Double = Gain
+        If (absGain < 0) Then
+            absGain *= -1
         End If
 
         ' This is a polynomial in |Gain| with nodes at 3, 6, 9 and 12. Gain 3 gives 1.9799, and
         ' gain 6 gives about 1.4001.
-        Dim d As Double = a - 3.0
-        Dim pfTmp As Double = 1.9799 - 0.19327634 * d
-        d *= (a - 6.0)
-        pfTmp += 0.01610636 * d
-        d *= (a - 9.0)
-        pfTmp -= 0.00052378412 * d
-        d *= (a - 12.0)
-        pfTmp -= 0.000032736507 * d
+        Dim product As Double = absGain - 3.0
+        Dim qFactor As Double = 1.9799 - 0.19327634 * product
+        product *= (absGain - 6.0)
+        qFactor += 0.01610636 * product
+        product *= (absGain - 9.0)
+        qFactor -= 0.00052378412 * product
+        product *= (absGain - 12.0)
+        qFactor -= 0.000032736507 * product
 
         Dim zQ As Double
         ' The result never exceeds Q*1.9799. A gain of 0 lands above the cap.
-        If (pfTmp > 1.9799) Then
+        If (qFactor > 1.9799) Then
             zQ = Q * 1.9799
         Else
-            zQ = Q * pfTmp
+            zQ = Q * qFactor
         End If
 
         Return zQ
