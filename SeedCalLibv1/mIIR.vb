@@ -45,8 +45,8 @@ Module mIIR
 
     End Function
 
-    Public Const IIR_TYPE_HIGHPASS_Q As Integer = (0)
-    Public Const IIR_TYPE_LOWPASS_Q As Integer = (1)
+    Public Const IIR_TYPE_HIGHPASS_Q As Integer = 0
+    Public Const IIR_TYPE_LOWPASS_Q As Integer = 1
 
     ''' <summary>
     ''' Only the coefficients are set, and s1 and s2 keep their values. For example, a lowpass at
