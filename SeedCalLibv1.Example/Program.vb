@@ -62,7 +62,7 @@ Public Module Program
         P.AeqFir.AutoLatencyEnable = True
         P.AeqFir.MinimizeError = True
         P.AeqFir.MaxFreq = 20000
-        P.AeqIir.Fs = 48000
+        P.AeqIir.Fs = FS
         P.AeqIir.NrFilters = 10
         P.AeqIir.MaxFilterGaindB = 6
         P.AeqIir.MinFilterGaindB = -12
