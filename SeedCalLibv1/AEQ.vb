@@ -2828,7 +2828,7 @@ Public Class AEQ : Implements _AEQ
         Dim MinGIdx As Integer = Math.Max(CInt(AeqIirParams.MinFilterGaindB * 2 + 30), 0)
         Dim SineSqrTable() As Double
         Dim CpxExpTable() As Double
-        Dim GIdxMin, GIdxMax As Integer
+        Dim FreqIdxMin, FreqIdxMax As Integer
         Dim LpFreq, HpFreq, LpGIdx, HpGIdx As Integer
         Dim LpBestIdx, HpBestIdx As Integer
         Dim LpBestValue, HpBestValue As Double
@@ -2895,7 +2895,7 @@ Public Class AEQ : Implements _AEQ
             For FIdx As Integer = MaxQIdxL(pIdx) To MaxQIdxH(pIdx)
 
                 ' find peaks after inv. target was cut
-                If fdAeqIirFindBellFreq(AeqFreq, _AeqIirTargetMagndB, GIdxMin, GIdxMax, MaxQIdxCut(pIdx)) = 0 Then
+                If fdAeqIirFindBellFreq(AeqFreq, _AeqIirTargetMagndB, FreqIdxMin, FreqIdxMax, MaxQIdxCut(pIdx)) = 0 Then
                     ' If partition 0 or 1 finds nothing to correct, its unused slots move to the
                     ' next partition by lowering that partition's start to FIdx.
                     If pIdx <> 2 Then
@@ -2926,11 +2926,11 @@ Public Class AEQ : Implements _AEQ
                                        If Idx = 0 Then
 
                                            ' get LP freq. and gain table
-                                           LpFreq = CInt(AeqFreq(GIdxMin))
+                                           LpFreq = CInt(AeqFreq(FreqIdxMin))
                                            ' Fix truncates toward zero. Example: +3.2 dB gives 6 +
                                            ' 30 = 36, and -3.7 dB gives -7 + 30 = 23, before
                                            ' clamping to MinGIdx..MaxGIdx.
-                                           LpGIdx = CInt(Fix(_AeqIirTargetMagndB(GIdxMin) * 2) + 30)
+                                           LpGIdx = CInt(Fix(_AeqIirTargetMagndB(FreqIdxMin) * 2) + 30)
                                            If LpGIdx < MinGIdx Then LpGIdx = MinGIdx Else If LpGIdx > MaxGIdx Then LpGIdx = MaxGIdx
                                            For Idx2 As Integer = 0 To _AeqIirGainTableLen(LpGIdx) - 1
                                                LpGain(Idx2) = _AeqIirGainTable(5 * LpGIdx + Idx2)
@@ -2938,7 +2938,7 @@ Public Class AEQ : Implements _AEQ
 
                                            ' find best LP params
                                            Parallel.For(0, _AeqIirGainTableLen(LpGIdx), Sub(tIdx As Integer)
-                                                                                              LpValue(tIdx) = fdAeqIirFindBellQ(GIdxMin, _AeqIirTargetMagndB, SineSqrTable, LpFreq, LpGain(tIdx),
+                                                                                              LpValue(tIdx) = fdAeqIirFindBellQ(FreqIdxMin, _AeqIirTargetMagndB, SineSqrTable, LpFreq, LpGain(tIdx),
                                                                                                                                 LpQIdx(tIdx), MaxQIdx(pIdx), AeqIirParams.Fs, Length)
                                                                                           End Sub)
                                            ' Within a side, the candidate with the highest value
@@ -2956,8 +2956,8 @@ Public Class AEQ : Implements _AEQ
                                        Else
 
                                            ' get HP freq. and gain table
-                                           HpFreq = CInt(AeqFreq(GIdxMax))
-                                           HpGIdx = CInt(Fix(_AeqIirTargetMagndB(GIdxMax) * 2) + 30)
+                                           HpFreq = CInt(AeqFreq(FreqIdxMax))
+                                           HpGIdx = CInt(Fix(_AeqIirTargetMagndB(FreqIdxMax) * 2) + 30)
                                            If HpGIdx < MinGIdx Then HpGIdx = MinGIdx Else If HpGIdx > MaxGIdx Then HpGIdx = MaxGIdx
                                            For Idx2 As Integer = 0 To _AeqIirGainTableLen(HpGIdx) - 1
                                                HpGain(Idx2) = _AeqIirGainTable(5 * HpGIdx + Idx2)
@@ -2965,7 +2965,7 @@ Public Class AEQ : Implements _AEQ
 
                                            ' find best HP params
                                            Parallel.For(0, _AeqIirGainTableLen(HpGIdx), Sub(tIdx As Integer)
-                                                                                              HpValue(tIdx) = fdAeqIirFindBellQ(GIdxMax, _AeqIirTargetMagndB, SineSqrTable, HpFreq, HpGain(tIdx),
+                                                                                              HpValue(tIdx) = fdAeqIirFindBellQ(FreqIdxMax, _AeqIirTargetMagndB, SineSqrTable, HpFreq, HpGain(tIdx),
                                                                                                                                 HpQIdx(tIdx), MaxQIdx(pIdx), AeqIirParams.Fs, Length)
                                                                                           End Sub)
                                            HpBestIdx = 0
